@@ -30,8 +30,8 @@ Public Class Batch
         XPLANTIDfromXML = String.Empty
         SupplierfromXML = String.Empty
 
-        Dim conStr As String = "MultipleActiveResultSets=True; Integrated Security=SSPI; Data Source=sqlhost.example\SHIPDB;" & _
-                               "Initial Catalog=XCarrier_Dev1;"
+        Dim conStr As String = If(ConfigurationManager.AppSettings("ConnectionString"), "MultipleActiveResultSets=True; Integrated Security=SSPI; Data Source=sqlhost.example\SHIPDB;" & _
+                               "Initial Catalog=XCarrier_Dev1;")
         Dim con As SqlConnection = New SqlConnection(conStr)
         Console.WriteLine("Connection string is " & connectionstring)
         Try

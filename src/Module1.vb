@@ -30,8 +30,8 @@ Module Module1
 
     Sub Main(ByVal args() As String)
         Try
-            str = "MultipleActiveResultSets=True; Integrated Security=SSPI; Data Source=dbhost.example\X3V6;" _
-                   & "Initial Catalog=XCarrier_Dev1;"
+            str = If(ConfigurationManager.AppSettings("ConnectionString"), "MultipleActiveResultSets=True; Integrated Security=SSPI; Data Source=dbhost.example\X3V6;" _
+                   & "Initial Catalog=XCarrier_Dev1;")
         Catch ex As Exception
         End Try
 
@@ -92,7 +92,9 @@ Module Module1
         notify = New System.Windows.Forms.NotifyIcon()
         notify.Text = "ECS_BG_Thread_UPS 2.4"
         notify.ContextMenu = contextmenu
+        notify.Icon = System.Drawing.SystemIcons.Application
         notify.Visible = True
+        System.Windows.Forms.Application.Run()
 
 
     End Sub

@@ -464,7 +464,7 @@ Public Class UPS_Process
                         End If
 
                         ' The full shipment record is saved before the batch row is updated below.
-                        ' Any exception between the tracking lookup and SaveShipmentAllocation
+                        ' Any exception between the tracking lookup and SaveShipment
                         ' goes to the outer handler, so the batch row is left unchanged even
                         ' though the gateway returned a tracking number.
                         objSaveShipment.BatchAutoID = d("ID")
@@ -637,7 +637,7 @@ Public Class UPS_Process
                         objSaveShipment.ISSupplier = IsSupplier
                         objSaveShipment.SUPPLIER_PLANTID = SUPPLIER_PLANTID
                         objSaveShipment.XMLForDcos = xmldoc
-                        objSaveShipment.SaveShipmentAllocation()
+                        objSaveShipment.SaveShipment()
 
                     End If
                     Try

@@ -929,9 +929,9 @@ Public Class WMS_UPS
             Catch ex As Exception
 
             End Try
-            ' The void always posts to this fixed gateway address; shippingurl has no effect on
-            ' it.
-            Dim req As HttpWebRequest = HttpWebRequest.Create("https://demo.shipgateway.example/api/service.asmx")
+            ' The void posts to the VoidServiceUrl setting, or else to this fixed gateway address;
+            ' shippingurl has no effect on it.
+            Dim req As HttpWebRequest = HttpWebRequest.Create(If(ConfigurationManager.AppSettings("VoidServiceUrl"), "https://demo.shipgateway.example/api/service.asmx"))
 
             req.AllowAutoRedirect = False
             req.Method = "POST"
