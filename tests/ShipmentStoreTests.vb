@@ -1,0 +1,63 @@
+''' <summary>What the SHIP job stores: the error on a row with no service level, and the shipment
+''' that SaveShipment saves.</summary>
+<Collection("stand-ins")>
+Public Class ShipmentStoreTests
+    Private ReadOnly db As StandIns
+
+    Public Sub New(ByVal standIns As StandIns)
+        db = standIns
+    End Sub
+
+    <Fact>
+    Public Sub ShipRowWithoutServiceLevelGetsErrorText()
+        db.Exec("insert into XCARRIER_LOCATION (PLANT_ID, COMPANY) values (@p0, @p1)", "P30", "Acme")
+        db.Exec("insert into XCARRIER_BATCH (BATCH_ID, CUSTOMER_ID) values (@p0, @p1)", "B30", "C30")
+        db.Exec("insert into XCARRIER_BATCH_SHIPMENTS (ID, BATCHNO, PLANT_ID, STATUS, SHIPDATE, CARRIER, SERVICE, REQUESTNO) " &
+                "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", 30, "B30", "P30", "Open", "2024-03-07", "UPS", "Ground", "R30")
+        Dim errorText As Func(Of Object) = Function() db.Rows("select ERROR_DESC from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 30)(0)(0)
+        Dim output As String = db.RunProgram(StandIns.Request("SHIP", "B30", "P30", False), Function() Not IsDBNull(errorText()))
+        Assert.True("Unable to get service level code".Equals(errorText()), output)
+    End Sub
+
+    <Theory>
+    <InlineData(False, "XCARRIER_")>
+    <InlineData(True, "XCARRIER_SUPPLIER_")>
+    Public Sub SaveShipmentLinksPackageItemShipmentBatchRowAndShipRequest(ByVal supplier As Boolean, ByVal prefix As String)
+        Dim batchId As Integer = If(supplier, 3102, 3101)
+        Dim delivery As String = "R" & batchId
+        db.Exec("insert into " & prefix & "BATCH_SHIPMENTS (ID, BATCHNO, STATUS) values (@p0, @p1, @p2)", batchId, "B31", "Open")
+        db.Exec("insert into XCARRIER_SHIPREQUESTMASTER (SHIPREQ_ID, STATUS) values (@p0, @p1)", delivery, "Open")
+        Dim saver As New SaveShipment
+        saver.connectionstring = StandIns.ConnectionString
+        saver.ISSupplier = If(supplier, "TRUE", "")
+        saver.SUPPLIER_PLANTID = "S31"
+        saver.BatchAutoID = batchId
+        saver.DELIVERY_NUM = delivery
+        saver.PLANT_ID = "P31"
+        saver.COMPANY_ID = "C31"
+        saver.LOGIN_ID = "7"
+        saver.CREATED_ON = "2024-03-07"
+        saver.CREATED_BY = "7"
+        saver.TOTAL_WEIGHT = "2.50"
+        saver.TRACKING_NUMBER = "1ZTRACK" & batchId
+        saver.PUBLISHED_FREIGHT = "12.40"
+        saver.DISCOUNT_FREIGHT = "12.40"
+        saver.XMLForDcos = New Xml.XmlDocument
+        saver.SaveShipment()
+
+        Assert.True(saver.ECSShippingNo > 0)
+        Dim package As DataRow = db.Rows("select * from " & prefix & "PACKAGE_MASTER where HANDLING_UNIT = @p0", saver.HandlingUnit)(0)
+        Assert.Equal(saver.ECSShippingNo, CInt(package("SHIPPING_NUM")))
+        Assert.Equal(saver.TRACKING_NUMBER, package("TRACKING_NUM"))
+        Assert.Equal(2.5, CDbl(package("PACKAGE_WEIGHT")))
+        Assert.Equal(1, db.Rows("select * from " & prefix & "PACKAGE_ITEMS where HANDLING_UNIT = @p0", saver.HandlingUnit).Count)
+        Dim shipment As DataRow = db.Rows("select * from " & prefix & "SHIPMENTS where SHIPPING_NUM = @p0", saver.ECSShippingNo)(0)
+        Assert.Equal(delivery, shipment("DELIVERY_NUM"))
+        Assert.Equal(saver.TRACKING_NUMBER, shipment("TRACKING_NUMBER"))
+        If supplier Then Assert.Equal("S31", shipment("SUPPLIER_ID"))
+        Assert.Equal(saver.ECSShippingNo, CInt(db.Rows("select ECS_SHIPPINGNO from " & prefix & "BATCH_SHIPMENTS where ID = @p0", batchId)(0)(0)))
+        Dim shipRequest As DataRow = db.Rows("select * from XCARRIER_SHIPREQUESTMASTER where SHIPREQ_ID = @p0", delivery)(0)
+        Assert.Equal("Shipped", shipRequest("STATUS"))
+        Assert.Equal(12.4, CDbl(shipRequest("FREIGHT")))
+    End Sub
+End Class
