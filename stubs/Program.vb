@@ -11,7 +11,10 @@ Module Program
         Dim httpPort As Integer = If(args.Length > 2, CInt(args(2)), 80)
         Dim sqlServer As New SqlServerStandIn(args(0), sqlPort)
         sqlServer.Start()
+        Dim gateway As New GatewayStandIn(httpPort)
+        gateway.Start()
         Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & sqlPort & ", data in " & args(0))
+        Console.WriteLine("Shipping gateway stand-in on http://localhost:" & httpPort & "/")
         Thread.Sleep(Timeout.Infinite)
     End Sub
 End Module

@@ -15,7 +15,7 @@ Public Class ShipmentStoreTests
         db.Exec("insert into XCARRIER_BATCH_SHIPMENTS (ID, BATCHNO, PLANT_ID, STATUS, SHIPDATE, CARRIER, SERVICE, REQUESTNO) " &
                 "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", 30, "B30", "P30", "Open", "2024-03-07", "UPS", "Ground", "R30")
         Dim errorText As Func(Of Object) = Function() db.Rows("select ERROR_DESC from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 30)(0)(0)
-        Dim output As String = db.RunProgram(StandIns.Request("SHIP", "B30", "P30", False), Function() Not IsDBNull(errorText()))
+        Dim output As String = db.RunProgram(StandIns.Request("SHIP", "B30", "P30", False), Function(request, printed) Not IsDBNull(errorText()))
         Assert.True("Unable to get service level code".Equals(errorText()), output)
     End Sub
 

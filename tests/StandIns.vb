@@ -1,20 +1,23 @@
 Imports System.Diagnostics
 Imports System.Threading
 
-''' <summary>Starts the SQL Server stand-in on a new database file for the tests that need a database,
-''' and runs the built program as a user would.</summary>
+''' <summary>Starts the SQL Server stand-in on a new database file and the gateway stand-in for the
+''' tests that need them, and runs the built program as a user would.</summary>
 Public Class StandIns
     Implements IDisposable
     Public Const ConnectionString As String = "Data Source=127.0.0.1,1433;Initial Catalog=XCarrier_Dev1;User ID=ecs;Password=ecs"
     Private ReadOnly databaseFile As String = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N") & ".db")
     Private ReadOnly sqlServer As New Stubs.SqlServerStandIn(databaseFile, 1433)
+    Private ReadOnly gateway As New Stubs.GatewayStandIn(80)
 
     Public Sub New()
         sqlServer.Start()
+        gateway.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         sqlServer.Stop()
+        gateway.Stop()
     End Sub
 
     Private Shared Function Command(ByVal sql As String, ByVal connection As SqlConnection, ByVal values() As Object) As SqlCommand
@@ -43,11 +46,13 @@ Public Class StandIns
     End Function
 
     ''' <summary>Starts the built program in a new working directory holding the request file, waits
-    ''' until finished returns True (at most a minute), stops the program and returns what it printed.</summary>
-    Public Function RunProgram(ByVal request As String, ByVal finished As Func(Of Boolean)) As String
+    ''' until finished(request file, output so far) is True (at most a minute), stops the program and
+    ''' returns what it printed.</summary>
+    Public Function RunProgram(ByVal request As String, ByVal finished As Func(Of String, String, Boolean)) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "c:\Shipping\ECS\Request\BatchProcess.xml"), request)
+        Dim requestFile As String = Path.Combine(folder, "c:\Shipping\ECS\Request\BatchProcess.xml")
+        File.WriteAllText(requestFile, request)
         Dim start As New ProcessStartInfo("mono", """" & GetType(Batch).Assembly.Location & """")
         start.WorkingDirectory = folder
         start.UseShellExecute = False
@@ -61,12 +66,16 @@ Public Class StandIns
                                                    End Sub
             program.BeginOutputReadLine()
             Dim deadline As DateTime = DateTime.Now.AddMinutes(1)
-            While Not finished() AndAlso DateTime.Now < deadline
+            While Not finished(requestFile, Printed(output)) AndAlso DateTime.Now < deadline
                 Thread.Sleep(250)
             End While
             program.Kill()
             program.WaitForExit()
         End Using
+        Return Printed(output)
+    End Function
+
+    Private Shared Function Printed(ByVal output As Text.StringBuilder) As String
         SyncLock output
             Return output.ToString()
         End SyncLock
