@@ -752,6 +752,8 @@ Public Class WMS_UPS
                 Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim reader As New StreamReader(str)
                 Dim st As String = reader.ReadToEnd()
+                ' Closing the reader frees the connection for the next request to the gateway.
+                reader.Close()
                 Dim xmldoc As New XmlDocument
                 ' With no resolver set, no external DTD or entity is fetched while parsing.
                 xmldoc.XmlResolver = Nothing
@@ -949,6 +951,8 @@ Public Class WMS_UPS
                 Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim reader As New StreamReader(str)
                 Dim st As String = reader.ReadToEnd()
+                ' Closing the reader frees the connection for the next request to the gateway.
+                reader.Close()
                 Dim xmldoc As New XmlDocument
                 xmldoc.XmlResolver = Nothing
                 xmldoc.LoadXml(st)
