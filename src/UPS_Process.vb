@@ -694,7 +694,7 @@ Public Class UPS_Process
     ''' "A&amp;B &lt;Co&gt;" becomes "A&amp;amp;B &amp;lt;Co&amp;gt;". CStr formats non-string
     ''' values with the current culture, so a decimal 2.5 may appear as "2,5".
     ''' </summary>
-    Private Shared Function XmlText(ByVal value As Object) As String
+    Friend Shared Function XmlText(ByVal value As Object) As String
         If value Is Nothing OrElse IsDBNull(value) Then Return ""
         Return System.Security.SecurityElement.Escape(CStr(value))
     End Function

@@ -4,9 +4,10 @@
 ' and a freight from its own small rate table, or an Error naming what is missing; a void request
 ' voids a tracking number it issued and has not voided. It keeps the numbers it issued while it runs.
 Public Class GatewayStandIn
-    ' Base charge and charge a pound, by service code; other codes take the last row.
+    ' Base charge and charge a pound, by UPS service code or FedEx service type; others take the last row.
     Private Shared ReadOnly Rates As New Dictionary(Of String, Decimal()) From {
-        {"01", {25D, 2.5D}}, {"02", {15D, 1.75D}}, {"03", {8D, 0.9D}}, {"12", {11D, 1.2D}}, {"", {10D, 1D}}}
+        {"01", {25D, 2.5D}}, {"02", {15D, 1.75D}}, {"03", {8D, 0.9D}}, {"12", {11D, 1.2D}}, {"PRIORITY_OVERNIGHT", {28D, 2.6D}},
+        {"FEDEX_2_DAY", {16D, 1.8D}}, {"FEDEX_GROUND", {9D, 0.95D}}, {"", {10D, 1D}}}
     Private ReadOnly listener As New HttpListener
     Private ReadOnly issued As New Dictionary(Of String, Boolean)
     Private running As Long = 0
@@ -70,10 +71,20 @@ Public Class GatewayStandIn
         Return If(node Is Nothing, "", node.InnerText.Trim())
     End Function
 
+    ''' <summary>UPS requests as UPS_Process and WMS_UPS write them, FedEx requests as WMS_FEDEX
+    ''' writes them; both carriers get the same answers.</summary>
     Private Function Reply(ByVal request As XmlDocument) As String
+        Dim voided As String = Nothing
         If request.SelectSingleNode("//*[local-name()='VoidShipmentRequest']") IsNot Nothing Then
-            Return "<VoidShipmentResponse><Response>" & Void(Find(request, "VoidShipment", "ShipmentIdentificationNumber")) &
-                   "</Response></VoidShipmentResponse>"
+            voided = Find(request, "VoidShipment", "ShipmentIdentificationNumber")
+        ElseIf request.SelectSingleNode("//*[local-name()='DeleteShipmentRequest']") IsNot Nothing Then
+            voided = Find(request, "TrackingId", "TrackingNumber")
+        End If
+        If voided IsNot Nothing Then Return "<VoidShipmentResponse><Response>" & Void(voided) & "</Response></VoidShipmentResponse>"
+        If request.SelectSingleNode("//*[local-name()='ProcessShipmentRequest']") IsNot Nothing Then
+            ' FedEx tracking numbers are 12 digits: 7946 and the running number.
+            Return Ship(Find(request, "ClientDetail", "AccountNumber"), Find(request, "Recipient", "Address", "PostalCode"),
+                        Find(request, "RequestedShipment", "ServiceType"), Find(request, "RequestedPackageLineItems", "Weight", "Value"), "7946")
         End If
         If request.SelectSingleNode("//*[local-name()='ShipmentRequest']") IsNot Nothing Then
             Dim account As String = Find(request, "Shipment", "Shipper", "ShipperNumber")

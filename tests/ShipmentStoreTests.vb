@@ -10,10 +10,9 @@ Public Class ShipmentStoreTests
 
     <Fact>
     Public Sub ShipRowWithoutServiceLevelGetsErrorText()
-        db.Exec("insert into XCARRIER_LOCATION (PLANT_ID, COMPANY) values (@p0, @p1)", "P30", "Acme")
-        db.Exec("insert into XCARRIER_BATCH (BATCH_ID, CUSTOMER_ID) values (@p0, @p1)", "B30", "C30")
-        db.Exec("insert into XCARRIER_BATCH_SHIPMENTS (ID, BATCHNO, PLANT_ID, STATUS, SHIPDATE, CARRIER, SERVICE, REQUESTNO) " &
-                "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", 30, "B30", "P30", "Open", "2024-03-07", "UPS", "Ground", "R30")
+        db.SeedPlant("P30", "B30", "XCARRIER_")
+        db.Exec("delete from XCARRIER_SERVICELEVEL where PLANT_ID = @p0", "P30")
+        db.SeedShipmentRow("XCARRIER_BATCH_SHIPMENTS", 30, "B30", "P30", "UPS", 2, "10001")
         Dim errorText As Func(Of Object) = Function() db.Rows("select ERROR_DESC from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 30)(0)(0)
         Dim output As String = db.RunProgram(StandIns.Request("SHIP", "B30", "P30", False), Function(request, printed) Not IsDBNull(errorText()))
         Assert.True("Unable to get service level code".Equals(errorText()), output)
@@ -25,8 +24,8 @@ Public Class ShipmentStoreTests
     Public Sub SaveShipmentLinksPackageItemShipmentBatchRowAndShipRequest(ByVal supplier As Boolean, ByVal prefix As String)
         Dim batchId As Integer = If(supplier, 3102, 3101)
         Dim delivery As String = "R" & batchId
-        db.Exec("insert into " & prefix & "BATCH_SHIPMENTS (ID, BATCHNO, STATUS) values (@p0, @p1, @p2)", batchId, "B31", "Open")
-        db.Exec("insert into XCARRIER_SHIPREQUESTMASTER (SHIPREQ_ID, STATUS) values (@p0, @p1)", delivery, "Open")
+        db.Insert(prefix & "BATCH_SHIPMENTS", "ID", batchId, "BATCHNO", "B31", "STATUS", "Open")
+        db.Insert("XCARRIER_SHIPREQUESTMASTER", "SHIPREQ_ID", delivery, "STATUS", "Open")
         Dim saver As New SaveShipment
         saver.connectionstring = StandIns.ConnectionString
         saver.ISSupplier = If(supplier, "TRUE", "")
