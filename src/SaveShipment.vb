@@ -514,16 +514,15 @@ Public Class SaveShipment
     End Function
     ''' <summary>
     ''' Each DOCUMENT element gets one row in the document table, and then the inner loop writes one
-    ''' URL row for every DOCUMENT element, each carrying the outer element's description. With 3
-    ''' DOCUMENT elements this writes 3 document rows and 9 URL rows. Both tables are the supplier
-    ''' ones whatever ISSupplier holds.
+    ''' URL row for each of that element's own DOCUMENTURL elements, carrying its description. Both
+    ''' tables are the supplier ones whatever ISSupplier holds.
     ''' </summary>
     Public Sub SaveDocuments(ByVal strText As XmlDocument)
         Try
             Dim xmlNode As XmlNodeList = strText.GetElementsByTagName("DOCUMENT")
             'Save Document Details
             For Each xmlnode1 As XmlElement In xmlNode
-                Dim documentURLS As XmlNodeList = strText.GetElementsByTagName("DOCUMENTURL")
+                Dim documentURLS As XmlNodeList = xmlnode1.GetElementsByTagName("DOCUMENTURL")
                 Dim cn As New SqlConnection(str)
                 Dim cmShipdoc As New SqlCommand
                 Dim strDocQuery As String = String.Empty
@@ -553,14 +552,14 @@ Public Class SaveShipment
                         cmShipdoc.ExecuteNonQuery()
                         cn.Close()
                     End Using
-                    For Each xmlnode2 As XmlElement In xmlNode
+                    For Each xmlnode2 As XmlElement In documentURLS
                         Dim cn1 As New SqlConnection(str)
                         Dim cmdDocpath As New SqlCommand
                         Dim strDocURL As String = String.Empty
                         Using cn1
                             cn1.Open()
                             cmdDocpath.Connection = cn1
-                            Dim strdocURL1 As String = xmlnode2.Item("DOCUMENTURL").InnerText
+                            Dim strdocURL1 As String = xmlnode2.InnerText
                             Dim strURLQuery As String = "INSERT INTO XCARRIER_SUPPLIER_SHIPMENT_DOCUMENT_URLS(SHIPPING_NUM,DOCUMENT_URL,PLANT_ID,COMPANY_ID,DESCRIPTION) values(@SHIPPING_NUM,@DOCUMENT_URL,@PLANT_ID,@COMPANY_ID,@DESCRIPTION)"
                             cmdDocpath.CommandType = CommandType.Text
                             cmdDocpath.CommandText = strURLQuery

@@ -10,10 +10,12 @@ Public Class GatewayStandIn
         {"FEDEX_2_DAY", {16D, 1.8D}}, {"FEDEX_GROUND", {9D, 0.95D}}, {"", {10D, 1D}}}
     Private ReadOnly listener As New HttpListener
     Private ReadOnly issued As New Dictionary(Of String, Boolean)
+    Private ReadOnly labels As String
     Private running As Long = 0
 
     Public Sub New(ByVal port As Integer)
         listener.Prefixes.Add("http://localhost:" & port & "/")
+        labels = "http://localhost:" & port & "/labels/"
     End Sub
 
     Public Sub Start()
@@ -84,21 +86,22 @@ Public Class GatewayStandIn
         If request.SelectSingleNode("//*[local-name()='ProcessShipmentRequest']") IsNot Nothing Then
             ' FedEx tracking numbers are 12 digits: 7946 and the running number.
             Return Ship(Find(request, "ClientDetail", "AccountNumber"), Find(request, "Recipient", "Address", "PostalCode"),
-                        Find(request, "RequestedShipment", "ServiceType"), Find(request, "RequestedPackageLineItems", "Weight", "Value"), "7946")
+                        Find(request, "RequestedShipment", "ServiceType"), Find(request, "RequestedPackageLineItems", "Weight", "Value"), "7946", "FedEx")
         End If
         If request.SelectSingleNode("//*[local-name()='ShipmentRequest']") IsNot Nothing Then
             Dim account As String = Find(request, "Shipment", "Shipper", "ShipperNumber")
             Dim service As String = Find(request, "Shipment", "Service", "Code")
             Return Ship(account, Find(request, "ShipTo", "Address", "PostalCode"), service,
-                        Find(request, "Package", "PackageWeight", "Weight"), "1Z" & account & service)
+                        Find(request, "Package", "PackageWeight", "Weight"), "1Z" & account & service, "UPS")
         End If
         Return "<Response><Error><ErrorDescription>No ship or void request found</ErrorDescription></Error></Response>"
     End Function
 
     ''' <summary>Ships when account, postal code, service and a weight above 0 are all given; the
-    ''' tracking number is the prefix and a running number.</summary>
+    ''' tracking number is the prefix and a running number, and the answer names the carrier's label
+    ''' in one DOCUMENT.</summary>
     Private Function Ship(ByVal account As String, ByVal postalCode As String, ByVal service As String,
-                          ByVal weightText As String, ByVal trackingPrefix As String) As String
+                          ByVal weightText As String, ByVal trackingPrefix As String, ByVal carrier As String) As String
         Dim weight As Decimal
         Dim missing As New List(Of String)
         If account = "" Then missing.Add("shipper account")
@@ -120,7 +123,9 @@ Public Class GatewayStandIn
         Dim text As String = Security.SecurityElement.Escape(tracking)
         Return "<ShipmentResponse><Response><ResponseStatus>Success</ResponseStatus></Response><ShipmentResults>" &
                "<MasterTracking>" & text & "</MasterTracking><TrackingNumber>" & text & "</TrackingNumber>" &
-               "<TotalFreight>USD" & freight & "</TotalFreight></ShipmentResults></ShipmentResponse>"
+               "<TotalFreight>USD" & freight & "</TotalFreight></ShipmentResults><DOCUMENTS><DOCUMENT><PROVIDER>" & carrier &
+               "</PROVIDER><DOCUMENTTYPE>LABEL</DOCUMENTTYPE><DOCUMENTDESCRIPTION>Shipping label</DOCUMENTDESCRIPTION>" &
+               "<NUMBEROFFOCUMENTS>1</NUMBEROFFOCUMENTS><DOCUMENTURL>" & labels & text & ".gif</DOCUMENTURL></DOCUMENT></DOCUMENTS></ShipmentResponse>"
     End Function
 
     ''' <summary>"" when the number was issued here and not voided yet, else an Error saying why.</summary>

@@ -59,4 +59,28 @@ Public Class ShipmentStoreTests
         Assert.Equal("Shipped", shipRequest("STATUS"))
         Assert.Equal(12.4, CDbl(shipRequest("FREIGHT")))
     End Sub
+
+    <Fact>
+    Public Sub SaveDocumentsWritesEachDocumentWithItsOwnUrlAndSkipsAnIncompleteOne()
+        Dim answer As New Xml.XmlDocument
+        answer.LoadXml("<ShipmentResponse><DOCUMENTS>" &
+            "<DOCUMENT><PROVIDER>UPS</PROVIDER><DOCUMENTTYPE>LABEL</DOCUMENTTYPE><DOCUMENTDESCRIPTION>Label</DOCUMENTDESCRIPTION>" &
+            "<NUMBEROFFOCUMENTS>1</NUMBEROFFOCUMENTS><DOCUMENTURL>http://docs/label.gif</DOCUMENTURL></DOCUMENT>" &
+            "<DOCUMENT><PROVIDER>UPS</PROVIDER><DOCUMENTDESCRIPTION>No type</DOCUMENTDESCRIPTION>" &
+            "<NUMBEROFFOCUMENTS>1</NUMBEROFFOCUMENTS><DOCUMENTURL>http://docs/none.pdf</DOCUMENTURL></DOCUMENT>" &
+            "<DOCUMENT><PROVIDER>ECS</PROVIDER><DOCUMENTTYPE>SLIP</DOCUMENTTYPE><DOCUMENTDESCRIPTION>Packing slip</DOCUMENTDESCRIPTION>" &
+            "<NUMBEROFFOCUMENTS>1</NUMBEROFFOCUMENTS><DOCUMENTURL>http://docs/slip.pdf</DOCUMENTURL></DOCUMENT>" &
+            "</DOCUMENTS></ShipmentResponse>")
+        Dim saver As New SaveShipment
+        saver.str = StandIns.ConnectionString
+        saver.ECSShippingNo = 9001
+        saver.SaveDocuments(answer)
+
+        Dim documents As DataRowCollection = db.Rows("select DESCRIPTION from XCARRIER_SUPPLIER_SHIPMENT_DOCUMENTS where SHIPPING_NUM = @p0 order by DESCRIPTION", 9001)
+        Assert.Equal(New Object() {"Label", "Packing slip"}, documents.Cast(Of DataRow).Select(Function(r) r(0)).ToArray())
+        Dim urls As DataRowCollection = db.Rows("select DESCRIPTION, DOCUMENT_URL from XCARRIER_SUPPLIER_SHIPMENT_DOCUMENT_URLS where SHIPPING_NUM = @p0 order by DESCRIPTION", 9001)
+        Assert.Equal(2, urls.Count)
+        Assert.Equal("http://docs/label.gif", urls(0)("DOCUMENT_URL"))
+        Assert.Equal("http://docs/slip.pdf", urls(1)("DOCUMENT_URL"))
+    End Sub
 End Class

@@ -30,6 +30,8 @@ Public Class UpsJobTests
             Assert.True(CDbl(shipped("FREIGHT")) > 0)
             Dim shipment As DataRow = db.Rows("select * from " & prefix & "SHIPMENTS where TRACKING_NUMBER = @p0", shipped("TRACKING_NO"))(0)
             Assert.Equal(CInt(shipped("ECS_SHIPPINGNO")), CInt(shipment("SHIPPING_NUM")))
+            Assert.Equal(1, db.Rows("select * from XCARRIER_SUPPLIER_SHIPMENT_DOCUMENT_URLS where SHIPPING_NUM = @p0 and DOCUMENT_URL = @p1",
+                                    shipment("SHIPPING_NUM"), "http://localhost:80/labels/" & CStr(shipped("TRACKING_NO")) & ".gif").Count)
             If supplier Then Assert.Equal("S9", shipment("SUPPLIER_ID"))
         Next
         Assert.Equal("Open", rows()(2)("STATUS"))
