@@ -1,6 +1,3 @@
-Imports System.Diagnostics
-Imports System.Threading
-
 ''' <summary>Starts the SQL Server stand-in on a new database file and the gateway stand-in for the
 ''' tests that need them, and runs the built program as a user would.</summary>
 Public Class StandIns
