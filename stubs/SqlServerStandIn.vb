@@ -240,14 +240,13 @@ Public Class SqlServerStandIn
         If value Is Nothing Then Return DBNull.Value
         If TypeOf value Is DateTime Then Return CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
         If TypeOf value Is Boolean Then Return If(CBool(value), 1, 0)
-        If TypeOf value Is Decimal OrElse TypeOf value Is Single Then Return CDbl(value)
-        If TypeOf value Is Guid Then Return value.ToString()
+        If TypeOf value Is Decimal Then Return CDbl(value)
         Return value
     End Function
 
     ''' <summary>T-SQL "select [distinct] top N ..." becomes "select [distinct] ... limit N", the limit
     ''' placed where that select ends: at the parenthesis that closes it, a ";" or the end.</summary>
-    Public Shared Function RewriteTop(ByVal sql As String) As String
+    Private Shared Function RewriteTop(ByVal sql As String) As String
         Dim pattern As New RegularExpressions.Regex("\bselect\s+(distinct\s+)?top\s*\(?\s*(\d+)\s*\)?\s", RegularExpressions.RegexOptions.IgnoreCase)
         Dim match As RegularExpressions.Match = pattern.Match(sql)
         While match.Success
@@ -346,7 +345,6 @@ Public Class ResultSet
     End Function
 
     Public Shared Function Text(ByVal value As Object) As String
-        If TypeOf value Is Byte() Then Return Encoding.UTF8.GetString(CType(value, Byte()))
         Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
     End Function
 End Class
@@ -558,24 +556,14 @@ Public Class TdsReader
         Dim start As Integer = position
         p.Type = CByte([Byte]())
         Select Case p.Type
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
+            Case &H26, &H68, &H6D, &H6F
                 p.MaxLength = [Byte]()
             Case &H6A, &H6C
                 p.MaxLength = [Byte]()
                 Take(2)
-            Case &H29, &H2A, &H2B
-                p.MaxLength = [Byte]()
-            Case &H28
-            Case &HE7, &HEF, &HA7, &HAF
+            Case &HE7, &HEF
                 p.MaxLength = UInt16()
                 Take(5)
-            Case &HA5, &HAD
-                p.MaxLength = UInt16()
-            Case &H63, &H23
-                p.MaxLength = BitConverter.ToInt32(Take(4), 0)
-                Take(5)
-            Case &H22
-                p.MaxLength = BitConverter.ToInt32(Take(4), 0)
             Case Else
                 Throw New NotSupportedException("The SQL Server stand-in does not take TDS type " & p.Type & ".")
         End Select
@@ -585,32 +573,43 @@ Public Class TdsReader
         Return p
     End Function
 
+    ''' <summary>The value of the types Mono's SqlClient sends for the program's values: int, bit,
+    ''' float, decimal, datetime and nvarchar (nvarchar(max) in chunks).</summary>
     Private Function ReadValue(ByVal p As RpcParam) As Object
-        Dim bytes As Byte()
+        If p.Type = &HE7 OrElse p.Type = &HEF Then
+            Dim text As Byte()
+            If p.MaxLength = &HFFFF Then
+                text = ReadPlp()
+            Else
+                Dim length As Integer = UInt16()
+                text = If(length = &HFFFF, Nothing, Take(length))
+            End If
+            Return If(text Is Nothing, Nothing, Encoding.Unicode.GetString(text))
+        End If
+        Dim size As Integer = [Byte]()
+        If size = 0 Then Return Nothing
+        Dim b As Byte() = Take(size)
         Select Case p.Type
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
-                If p.MaxLength = &HFFFF Then
-                    bytes = ReadPlp()
-                Else
-                    Dim length As Integer = UInt16()
-                    bytes = If(length = &HFFFF, Nothing, Take(length))
-                End If
-            Case &H63, &H23, &H22
-                Dim length As Integer = BitConverter.ToInt32(Take(4), 0)
-                bytes = If(length = -1, Nothing, Take(length))
+            Case &H26
+                Select Case size
+                    Case 1 : Return CLng(b(0))
+                    Case 2 : Return CLng(BitConverter.ToInt16(b, 0))
+                    Case 4 : Return CLng(BitConverter.ToInt32(b, 0))
+                    Case Else : Return BitConverter.ToInt64(b, 0)
+                End Select
+            Case &H68
+                Return b(0) <> 0
+            Case &H6D
+                Return If(size = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
+            Case &H6F
+                ' Days since 1900-01-01, then three hundredths of a second since midnight.
+                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(BitConverter.ToUInt32(b, 4) * 10.0 / 3.0)
             Case Else
-                Dim length As Integer = [Byte]()
-                If length = 0 Then Return Nothing
-                Return Number(p, Take(length))
-        End Select
-        If bytes Is Nothing Then Return Nothing
-        Select Case p.Type
-            Case &HE7, &HEF, &H63
-                Return Encoding.Unicode.GetString(bytes)
-            Case &HA7, &HAF, &H23
-                Return Encoding.UTF8.GetString(bytes)
-            Case Else
-                Return bytes
+                ' decimal: a sign byte (1 positive), then the unscaled value, little-endian.
+                Dim magnitude(15) As Byte
+                Array.Copy(b, 1, magnitude, 0, size - 1)
+                Return New Decimal(BitConverter.ToInt32(magnitude, 0), BitConverter.ToInt32(magnitude, 4), BitConverter.ToInt32(magnitude, 8),
+                                   b(0) = 0, p.TypeInfo(3))
         End Select
     End Function
 
@@ -623,43 +622,5 @@ Public Class TdsReader
             If chunk = 0 Then Return value.ToArray()
             value.Write(Take(chunk), 0, chunk)
         Loop
-    End Function
-
-    Private Shared Function Number(ByVal p As RpcParam, ByVal b As Byte()) As Object
-        Dim full(15) As Byte
-        Select Case p.Type
-            Case &H26
-                Array.Copy(b, full, b.Length)
-                If b.Length < 8 AndAlso (b(b.Length - 1) And &H80) <> 0 AndAlso b.Length > 1 Then
-                    For i As Integer = b.Length To 7
-                        full(i) = &HFF
-                    Next
-                End If
-                Return BitConverter.ToInt64(full, 0)
-            Case &H68
-                Return b(0) <> 0
-            Case &H6D
-                Return If(b.Length = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-            Case &H6E
-                If b.Length = 4 Then Return BitConverter.ToInt32(b, 0) / 10000D
-                Return ((CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000D
-            Case &H6A, &H6C
-                Array.Copy(b, 1, full, 0, b.Length - 1)
-                Return New Decimal(BitConverter.ToInt32(full, 0), BitConverter.ToInt32(full, 4), BitConverter.ToInt32(full, 8),
-                                   b(0) = 0, CByte(p.TypeInfo(3)))
-            Case &H6F
-                If b.Length = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(BitConverter.ToUInt32(b, 4) * 10.0 / 3.0)
-            Case &H28, &H2A
-                ' date: 3 bytes of days since 0001-01-01, after the time for datetime2.
-                Dim days As Integer = b(b.Length - 3) Or (CInt(b(b.Length - 2)) << 8) Or (CInt(b(b.Length - 1)) << 16)
-                Array.Copy(b, full, b.Length - 3)
-                Dim ticks As Long = BitConverter.ToInt64(full, 0) * CLng(Math.Pow(10, 7 - p.MaxLength))
-                Return New DateTime(1, 1, 1).AddDays(days).AddTicks(If(p.Type = &H28, 0, ticks))
-            Case &H24
-                Return New Guid(b)
-            Case Else
-                Return b
-        End Select
     End Function
 End Class
