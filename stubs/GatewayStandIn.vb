@@ -128,7 +128,8 @@ Public Class GatewayStandIn
                "<NUMBEROFFOCUMENTS>1</NUMBEROFFOCUMENTS><DOCUMENTURL>" & labels & text & ".gif</DOCUMENTURL></DOCUMENT></DOCUMENTS></ShipmentResponse>"
     End Function
 
-    ''' <summary>"" when the number was issued here and not voided yet, else an Error saying why.</summary>
+    ''' <summary>A Success status when the number was issued here and not voided yet (it is voided now),
+    ''' else an Error saying why.</summary>
     Private Function Void(ByVal tracking As String) As String
         Dim problem As String = ""
         SyncLock issued
