@@ -54,9 +54,11 @@ Module Module1
                     Try
                         ' The request is already loaded into doc, so the file is deleted before
                         ' the batch runs. This keeps the next pass from picking up the same
-                        ' request. A failed delete is ignored.
+                        ' request. A failed delete goes to the handler below, so the request does
+                        ' not run until its file can be removed.
                         System.IO.File.Delete("c:\Shipping\ECS\Request\BatchProcess.xml")
                     Catch ex As Exception
+                        Throw
                     End Try
                     ' The operation match ignores case. Any other value does nothing, and its file
                     ' is already gone.
@@ -74,12 +76,13 @@ Module Module1
                         obj.statBatchCancel()
                     End If
                 Else
-                    ' The loop sleeps only when no request file is waiting. After a batch it
-                    ' checks again at once.
+                    ' The loop sleeps when no request file is waiting or a pass failed. After a
+                    ' batch it checks again at once.
                     Thread.Sleep(3000)
                 End If
             Catch ex As Exception
                 Console.WriteLine("Error in reading xml" & ex.Message.ToString)
+                Thread.Sleep(3000)
             End Try
         Loop
     End Sub

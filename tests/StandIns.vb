@@ -91,14 +91,16 @@ Public Class StandIns
         Next
     End Sub
 
-    ''' <summary>Starts the built program in a new working directory holding the request file, waits
-    ''' until finished(request file, output so far) is True (at most a minute), stops the program and
-    ''' returns what it printed.</summary>
-    Public Function RunProgram(ByVal request As String, ByVal finished As Func(Of String, String, Boolean)) As String
+    ''' <summary>Starts the built program in a new working directory holding the request file (after
+    ''' beforeStart, if given, has had the file's path), waits until finished(request file, output so
+    ''' far) is True (at most a minute), stops the program and returns what it printed.</summary>
+    Public Function RunProgram(ByVal request As String, ByVal finished As Func(Of String, String, Boolean),
+                               Optional ByVal beforeStart As Action(Of String) = Nothing) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Dim requestFile As String = Path.Combine(folder, "c:\Shipping\ECS\Request\BatchProcess.xml")
         File.WriteAllText(requestFile, request)
+        If beforeStart IsNot Nothing Then beforeStart(requestFile)
         Dim start As New ProcessStartInfo("mono", """" & GetType(Batch).Assembly.Location & """")
         start.WorkingDirectory = folder
         start.UseShellExecute = False

@@ -95,12 +95,32 @@ Public Class UpsJobTests
         Assert.True(IsDBNull(row("ERROR_DESC")))
 
         Dim kept As Boolean = False
-        Dim output As String = db.RunProgram("<BatchRequest><BATCHID>B70</BATCHID></BatchRequest>",
-                                             Function(request, printed)
-                                                 kept = File.Exists(request)
-                                                 Return printed.Contains("Error in reading xml")
-                                             End Function)
-        Assert.Contains("Error in reading xml", output)
+        Dim firstError As DateTime = DateTime.MaxValue
+        Dim untilErrorAndFourSeconds As Func(Of String, String, Boolean) =
+            Function(request, printed)
+                kept = File.Exists(request)
+                If printed.Contains("Error in reading xml") AndAlso firstError = DateTime.MaxValue Then firstError = DateTime.Now
+                Return firstError < DateTime.MaxValue AndAlso DateTime.Now > firstError.AddSeconds(4)
+            End Function
+        Dim output As String = db.RunProgram("<BatchRequest><BATCHID>B70</BATCHID></BatchRequest>", untilErrorAndFourSeconds)
         Assert.True(kept)
+        ' The request is tried again every 3 seconds, not in a busy loop.
+        Assert.InRange(Text.RegularExpressions.Regex.Matches(output, "Error in reading xml").Count, 1, 3)
+
+        ' A request whose file cannot be removed does not run, or it would run again on every pass.
+        Dim locked As String = Nothing
+        firstError = DateTime.MaxValue
+        Try
+            output = db.RunProgram(StandIns.Request("CANCEL", "M70", "P70", False), untilErrorAndFourSeconds,
+                                   Sub(request)
+                                       locked = request
+                                       Process.Start("chattr", "+i """ & request & """").WaitForExit()
+                                   End Sub)
+        Finally
+            Process.Start("chattr", "-i """ & locked & """").WaitForExit()
+        End Try
+        Assert.True(kept)
+        Assert.DoesNotContain("Entered in Cancel method", output)
+        Assert.InRange(Text.RegularExpressions.Regex.Matches(output, "Error in reading xml").Count, 1, 3)
     End Sub
 End Class
