@@ -403,13 +403,13 @@ Public Class UPS_Process
                     xmldoc.LoadXml(xmlresponse)
                     Console.WriteLine("Got response at ID " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString())
                     Try
-                        ' The file gets finalstr, the outgoing request, and is appended to when it
-                        ' already exists. Repeated calls with the same REF1 and xcount therefore
+                        ' The file gets the gateway's answer, and is appended to when it already
+                        ' exists. Repeated calls with the same REF1 and xcount therefore
                         ' accumulate in one file. Write failures, such as a missing folder, are
                         ' ignored.
                         Using writer As New StreamWriter("c:\Shipping\xml\response_" & d("REF1") & "_" & xcount & ".xml", True)
 
-                            writer.WriteLine(finalstr)
+                            writer.WriteLine(xmlresponse)
 
                         End Using
                     Catch ex As Exception

@@ -20,9 +20,18 @@ Public Class UpsJobTests
         db.SeedShipmentRow(prefix & "BATCH_SHIPMENTS", firstId + 1, batch, plant, "UPS", 4, "10001")
         db.SeedShipmentRow(prefix & "BATCH_SHIPMENTS", firstId + 2, batch, plant, "UPS", Nothing, "10001")
         Dim rows As Func(Of DataRowCollection) = Function() db.Rows("select * from " & prefix & "BATCH_SHIPMENTS where BATCHNO = @p0 order by ID", batch)
+        Dim folder As String = ""
         Dim output As String = db.RunProgram(StandIns.Request("SHIP", batch, plant, supplier),
-            Function(request, printed) rows()(0)("STATUS").Equals("Shipped") AndAlso rows()(1)("STATUS").Equals("Shipped") AndAlso
-                                       Not IsDBNull(rows()(2)("ERROR_DESC")))
+            Function(request, printed)
+                folder = Path.GetDirectoryName(request)
+                Return rows()(0)("STATUS").Equals("Shipped") AndAlso rows()(1)("STATUS").Equals("Shipped") AndAlso
+                       Not IsDBNull(rows()(2)("ERROR_DESC"))
+            End Function)
+        ' The response log of the first row (REF1 "R" & ID) holds the gateway's answer, not the request
+        ' with the account's password.
+        Dim responseLog As String = File.ReadAllText(Path.Combine(folder, "c:\Shipping\xml\response_R" & firstId & "_.xml"))
+        Assert.Contains(CStr(rows()(0)("TRACKING_NO")), responseLog)
+        Assert.DoesNotContain("<v1:Password>", responseLog)
         For i As Integer = 0 To 1
             Dim shipped As DataRow = rows()(i)
             Assert.True("Shipped".Equals(shipped("STATUS")), output)
