@@ -60,8 +60,8 @@ Public Class WMS_FEDEX
 
     ''' <summary>
     ''' Deletes the FedEx shipment TrackingNo, then writes Cancelled, or the answer's error
-    ''' description, to the MIVEREL_BATCH_SHIPMENTS row d and marks its MIVEREL_SHIPMENTS row cancelled
-    ''' and inactive, as WMS_UPS.voidShipment_SOAP does.
+    ''' description, to the MIVEREL_BATCH_SHIPMENTS row d and, when cancelled, marks its
+    ''' MIVEREL_SHIPMENTS row cancelled and inactive, as WMS_UPS.voidShipment_SOAP does.
     ''' </summary>
     Public Sub voidShipment_SOAP()
         Try
@@ -74,6 +74,7 @@ Public Class WMS_FEDEX
             If errorText IsNot Nothing Then status = errorText.InnerText
             Execute("update MIVEREL_BATCH_SHIPMENTS set [Status]=@status where batchno=@batchno and ID=@id and tracking_no=@trackingno",
                     "@status", status, "@batchno", d("batchno"), "@id", d("ID"), "@trackingno", TrackingNo)
+            If status <> "Cancelled" Then Return
             Execute("UPDATE MIVEREL_SHIPMENTS SET SHIPMENT_STATUS='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE=@now,UPDATED_ON=@now WHERE SHIPPING_NUM=@shippingnum and PLANT_ID=@plantid and COMPANY_ID=@companyid",
                     "@now", Date.Now, "@shippingnum", d("ECS_SHIPPINGNO"), "@plantid", d("PLANT_ID"), "@companyid", d("CUSTOMER_ID"))
         Catch ex As Exception

@@ -1015,12 +1015,11 @@ Public Class WMS_UPS
 
                 End Try
                 Try
+                    ' Only a void the gateway answered without an error cancels the shipment row.
+                    If status <> "Cancelled" Then Exit Try
                     Dim void_str As String
-                    ' This runs whenever the gateway answers 200, whatever status was read above.
-                    ' The shipment row is set to Cancelled and inactive even when the void
-                    ' response carried an error. Date.Now is concatenated as text in the current
-                    ' culture's format, so SQL Server has to parse that format under its own date
-                    ' settings.
+                    ' Date.Now is concatenated as text in the current culture's format, so SQL
+                    ' Server has to parse that format under its own date settings.
                     void_str = "UPDATE MIVEREL_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE='" & Date.Now & "', UPDATED_ON='" & Date.Now & "'  WHERE SHIPPING_NUM=@shippingnum and PLANT_ID=@plantid and COMPANY_ID=@companyid"
                     Dim cmd As New SqlClient.SqlCommand(void_str, shippingcon)
                     ' The shipment row is found by ECS_SHIPPINGNO, PLANT_ID and CUSTOMER_ID from

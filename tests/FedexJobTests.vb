@@ -43,10 +43,15 @@ Public Class FedexJobTests
         fedex.shippingurl = StandIns.GatewayUrl
         fedex.processShipment_SOAP()
         Dim issued As Object = db.Rows("select TRACKING_NO from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 811)(0)(0)
-        db.SeedCancelBatch("M81", "FedEx", New Object() {812, issued})
-        Dim status As Func(Of Object) = Function() db.Rows("select STATUS from MIVEREL_BATCH_SHIPMENTS where ID = @p0", 812)(0)(0)
-        Dim output As String = db.RunProgram(StandIns.Request("CANCEL", "M81", "P50", False), Function(request, printed) Not status().Equals("Shipped"))
-        Assert.True("Cancelled".Equals(status()), output)
-        Assert.Equal("Cancelled", db.Rows("select SHIPMENT_STATUS from MIVEREL_SHIPMENTS where SHIPPING_NUM = @p0", 5812)(0)(0))
+        db.SeedCancelBatch("M81", "FedEx", New Object() {812, issued}, New Object() {813, "794699999999"})
+        Dim status As Func(Of Integer, Object) = Function(id) db.Rows("select STATUS from MIVEREL_BATCH_SHIPMENTS where ID = @p0", id)(0)(0)
+        Dim output As String = db.RunProgram(StandIns.Request("CANCEL", "M81", "P50", False),
+                                             Function(request, printed) Not status(812).Equals("Shipped") AndAlso Not status(813).Equals("Shipped"))
+        Assert.True("Cancelled".Equals(status(812)), output)
+        Dim shipmentStatus As Func(Of Integer, Object) = Function(number) db.Rows("select SHIPMENT_STATUS from MIVEREL_SHIPMENTS where SHIPPING_NUM = @p0", number)(0)(0)
+        Assert.Equal("Cancelled", shipmentStatus(5812))
+        ' A refused void leaves its shipment shipped.
+        Assert.Equal("Tracking number 794699999999 was not issued by this gateway", status(813))
+        Assert.Equal("Shipped", shipmentStatus(5813))
     End Sub
 End Class

@@ -85,6 +85,10 @@ Public Class UpsJobTests
         Assert.Equal(0, CInt(shipment("ACTIVE_SHIPMENT")))
         Assert.Equal("Tracking number 1ZNOTISSUED was not issued by this gateway", status(503))
         Assert.Equal("Tracking number 1ZNOTISSUED4 was not issued by this gateway", status(504))
+        ' A refused void leaves its shipment shipped and active.
+        Dim refused As DataRow = db.Rows("select * from MIVEREL_SHIPMENTS where SHIPPING_NUM = @p0", 5503)(0)
+        Assert.Equal("Shipped", refused("SHIPMENT_STATUS"))
+        Assert.Equal(1, CInt(refused("ACTIVE_SHIPMENT")))
     End Sub
 
     <Fact>
