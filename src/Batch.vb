@@ -30,8 +30,8 @@ Public Class Batch
         XPLANTIDfromXML = String.Empty
         SupplierfromXML = String.Empty
 
-        Dim conStr As String = If(ConfigurationManager.AppSettings("ConnectionString"), "MultipleActiveResultSets=True; Integrated Security=SSPI; Data Source=sqlhost.example\SHIPDB;" & _
-                               "Initial Catalog=XCarrier_Dev1;")
+        ' The batch's own queries use the caller's database, as its threads do.
+        Dim conStr As String = connectionstring
         Dim con As SqlConnection = New SqlConnection(conStr)
         Console.WriteLine("Connection string is " & connectionstring)
         Try
@@ -66,8 +66,8 @@ Public Class Batch
             SqlAdapter1.Fill(Dataset2)
             Console.WriteLine("Query to get plant information" & strCSP1)
             Console.WriteLine("Plant info" & Dataset2.Tables(0).Rows.Count.ToString())
-            Console.WriteLine("Company info" & Dataset2.Tables(0).Rows(0)("COMPANY").ToString())
             If Dataset2.Tables(0).Rows.Count > 0 Then
+                Console.WriteLine("Company info" & Dataset2.Tables(0).Rows(0)("COMPANY").ToString())
 
                 ' Each field has its own Try. A DBNull or missing column leaves only that field at
                 ' its previous value, because under Option Strict Off assigning DBNull to a String
@@ -426,15 +426,15 @@ LastBlock:
 
     End Sub
     ''' <summary>
-    ''' Writes an error text to one batch shipment row, using a connection opened for this call
-    ''' only. Exceptions go to the caller.
+    ''' Writes an error text to one batch shipment row in the caller's database, using a connection
+    ''' opened for this call only. Exceptions go to the caller.
     ''' </summary>
     Public Sub UpdateErrorInfo(ByVal ID As String, ByVal strErrorMessage As String)
 
         Dim con As SqlConnection
         Dim cmd As SqlCommand
         Dim strSql As String = String.Empty
-        con = New SqlConnection(str)
+        con = New SqlConnection(connectionstring)
         strSql = "update XCARRIER_BATCH_SHIPMENTS set ERROR_DESC=@ERROR_DESC " & _
                  " where ID=@ID "
         If con.State = ConnectionState.Closed Then

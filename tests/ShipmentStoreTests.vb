@@ -9,13 +9,15 @@ Public Class ShipmentStoreTests
     End Sub
 
     <Fact>
-    Public Sub ShipRowWithoutServiceLevelGetsErrorText()
-        db.SeedPlant("P30", "B30", "XCARRIER_")
-        db.Exec("delete from XCARRIER_SERVICELEVEL where PLANT_ID = @p0", "P30")
+    Public Sub ShipRowWithoutServiceLevelGetsErrorTextInCallersDatabaseForPlantWithoutLocation()
+        ' The plant P30 has no location row and no service levels, and this test host has no
+        ' ConnectionString setting: the batch works in the database its caller names.
         db.SeedShipmentRow("XCARRIER_BATCH_SHIPMENTS", 30, "B30", "P30", "UPS", 2, "10001")
-        Dim errorText As Func(Of Object) = Function() db.Rows("select ERROR_DESC from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 30)(0)(0)
-        Dim output As String = db.RunProgram(StandIns.Request("SHIP", "B30", "P30", False), Function(request, printed) Not IsDBNull(errorText()))
-        Assert.True("Unable to get service level code".Equals(errorText()), output)
+        Dim batch As New Batch
+        batch.connectionstring = StandIns.ConnectionString
+        batch.xml.LoadXml(StandIns.Request("SHIP", "B30", "P30", False))
+        batch.statBatch()
+        Assert.Equal("Unable to get service level code", db.Rows("select ERROR_DESC from XCARRIER_BATCH_SHIPMENTS where ID = @p0", 30)(0)(0))
     End Sub
 
     <Theory>
