@@ -85,26 +85,28 @@ Public Class GatewayStandIn
         If voided IsNot Nothing Then Return "<VoidShipmentResponse><Response>" & Void(voided) & "</Response></VoidShipmentResponse>"
         If request.SelectSingleNode("//*[local-name()='ProcessShipmentRequest']") IsNot Nothing Then
             ' FedEx tracking numbers are 12 digits: 7946 and the running number.
-            Return Ship(Find(request, "ClientDetail", "AccountNumber"), Find(request, "Recipient", "Address", "PostalCode"),
-                        Find(request, "RequestedShipment", "ServiceType"), Find(request, "RequestedPackageLineItems", "Weight", "Value"), "7946", "FedEx")
+            Return Ship(Find(request, "ClientDetail", "AccountNumber"), Find(request, "Recipient", "Address", "StreetLines"),
+                        Find(request, "Recipient", "Address", "PostalCode"), Find(request, "RequestedShipment", "ServiceType"),
+                        Find(request, "RequestedPackageLineItems", "Weight", "Value"), "7946", "FedEx")
         End If
         If request.SelectSingleNode("//*[local-name()='ShipmentRequest']") IsNot Nothing Then
             Dim account As String = Find(request, "Shipment", "Shipper", "ShipperNumber")
             Dim service As String = Find(request, "Shipment", "Service", "Code")
-            Return Ship(account, Find(request, "ShipTo", "Address", "PostalCode"), service,
+            Return Ship(account, Find(request, "ShipTo", "Address", "AddressLine"), Find(request, "ShipTo", "Address", "PostalCode"), service,
                         Find(request, "Package", "PackageWeight", "Weight"), "1Z" & account & service, "UPS")
         End If
         Return "<Response><Error><ErrorDescription>No ship or void request found</ErrorDescription></Error></Response>"
     End Function
 
-    ''' <summary>Ships when account, postal code, service and a weight above 0 are all given; the
-    ''' tracking number is the prefix and a running number, and the answer names the carrier's label
-    ''' in one DOCUMENT.</summary>
-    Private Function Ship(ByVal account As String, ByVal postalCode As String, ByVal service As String,
+    ''' <summary>Ships when account, the ship-to's first address line, postal code, service and a
+    ''' weight above 0 are all given; the tracking number is the prefix and a running number, and the
+    ''' answer names the carrier's label in one DOCUMENT.</summary>
+    Private Function Ship(ByVal account As String, ByVal address As String, ByVal postalCode As String, ByVal service As String,
                           ByVal weightText As String, ByVal trackingPrefix As String, ByVal carrier As String) As String
         Dim weight As Decimal
         Dim missing As New List(Of String)
         If account = "" Then missing.Add("shipper account")
+        If address = "" Then missing.Add("ship-to address")
         If postalCode = "" Then missing.Add("ship-to postal code")
         If service = "" Then missing.Add("service code")
         If Not Decimal.TryParse(weightText, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, weight) OrElse weight <= 0 Then

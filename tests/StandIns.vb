@@ -75,7 +75,7 @@ Public Class StandIns
                                ByVal carrier As String, ByVal weight As Object, ByVal postalCode As String)
         Insert(table, "ID", id, "BATCHNO", batch, "PLANT_ID", plant, "CUSTOMER_ID", "C" & plant, "LOGIN_ID", 7, "STATUS", "Open",
                "SHIPDATE", "2024-03-07", "CARRIER", carrier, "SERVICE", If(carrier = "UPS", "Ground", "FedEx Ground"), "REQUESTNO", "R" & id,
-               "REF1", "R" & id, "WEIGHT", weight, "QTY", 1, "SHIPTOCONTACT", "Bob", "SHIPTOZIPCODE", postalCode, "SHIPTOCITY", "New York",
+               "REF1", "R" & id, "WEIGHT", weight, "QTY", 1, "SHIPTOCONTACT", "Bob", "SHIPTOADDRESSLINE1", "2 Elm St", "SHIPTOZIPCODE", postalCode, "SHIPTOCITY", "New York",
                "SHIPTOCOUNTRY", "US")
     End Sub
 
