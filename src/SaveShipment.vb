@@ -151,11 +151,9 @@ Public Class SaveShipment
                 cmSavePackage.Parameters.AddWithValue("@OPERATION", "INSERTPACKAGE")
                 cmSavePackage.Parameters.AddWithValue("@ID", MaxPackID)
                 cmSavePackage.Parameters.AddWithValue("@PLANT_ID", PLANT_ID)
-                ' Stored weight is TOTAL_WEIGHT plus one, e.g. "12.5" gives 13.5. The package
-                ' update further down overwrites it with TOTAL_WEIGHT itself. An empty
-                ' TOTAL_WEIGHT is only defaulted to 0 further down, so here it makes Convert throw
-                ' and the package insert is skipped.
-                cmSavePackage.Parameters.AddWithValue("@PACKAGE_WEIGHT", Convert.ToDecimal(TOTAL_WEIGHT) + 1)
+                ' Stored weight is TOTAL_WEIGHT, e.g. "12.5" gives 12.5, and an empty TOTAL_WEIGHT
+                ' gives 0, as the shipment insert further down defaults it.
+                cmSavePackage.Parameters.AddWithValue("@PACKAGE_WEIGHT", Convert.ToDecimal(If(TOTAL_WEIGHT.Length = 0, "0", TOTAL_WEIGHT)))
                 cmSavePackage.Parameters.AddWithValue("@TOTAL_QUANTITY", 0)
                 cmSavePackage.Parameters.AddWithValue("@LOGIN_ID", LOGIN_ID)
                 cmSavePackage.Parameters.AddWithValue("@CUSTOMER_ID", COMPANY_ID)

@@ -21,9 +21,9 @@ Public Class ShipmentStoreTests
     End Sub
 
     <Theory>
-    <InlineData(False, "XCARRIER_")>
-    <InlineData(True, "XCARRIER_SUPPLIER_")>
-    Public Sub SaveShipmentLinksPackageItemShipmentBatchRowAndShipRequest(ByVal supplier As Boolean, ByVal prefix As String)
+    <InlineData(False, "XCARRIER_", "2.50")>
+    <InlineData(True, "XCARRIER_SUPPLIER_", "")>
+    Public Sub SaveShipmentLinksPackageItemShipmentBatchRowAndShipRequest(ByVal supplier As Boolean, ByVal prefix As String, ByVal weight As String)
         Dim batchId As Integer = If(supplier, 3102, 3101)
         Dim delivery As String = "R" & batchId
         db.Insert(prefix & "BATCH_SHIPMENTS", "ID", batchId, "BATCHNO", "B31", "STATUS", "Open")
@@ -39,7 +39,7 @@ Public Class ShipmentStoreTests
         saver.LOGIN_ID = "7"
         saver.CREATED_ON = "2024-03-07"
         saver.CREATED_BY = "7"
-        saver.TOTAL_WEIGHT = "2.50"
+        saver.TOTAL_WEIGHT = weight
         saver.TRACKING_NUMBER = "1ZTRACK" & batchId
         saver.PUBLISHED_FREIGHT = "12.40"
         saver.DISCOUNT_FREIGHT = "12.40"
@@ -50,7 +50,7 @@ Public Class ShipmentStoreTests
         Dim package As DataRow = db.Rows("select * from " & prefix & "PACKAGE_MASTER where HANDLING_UNIT = @p0", saver.HandlingUnit)(0)
         Assert.Equal(saver.ECSShippingNo, CInt(package("SHIPPING_NUM")))
         Assert.Equal(saver.TRACKING_NUMBER, package("TRACKING_NUM"))
-        Assert.Equal(2.5, CDbl(package("PACKAGE_WEIGHT")))
+        Assert.Equal(Val(weight), CDbl(package("PACKAGE_WEIGHT")))
         Assert.Equal(1, db.Rows("select * from " & prefix & "PACKAGE_ITEMS where HANDLING_UNIT = @p0", saver.HandlingUnit).Count)
         Dim shipment As DataRow = db.Rows("select * from " & prefix & "SHIPMENTS where SHIPPING_NUM = @p0", saver.ECSShippingNo)(0)
         Assert.Equal(delivery, shipment("DELIVERY_NUM"))
