@@ -39,8 +39,8 @@ Public Class UPS_Process
     Public SUPPLIER_PLANTID As String = ""
     Public service As String = ""
     ''' <summary>
-    ''' One SaveShipment instance serves every call on this object. Properties assigned only when a
-    ''' column is not DBNull otherwise keep whatever the instance already holds.
+    ''' Each shipment is saved through a new SaveShipment instance, so properties assigned only when
+    ''' a column is not DBNull keep their empty defaults rather than an earlier call's values.
     ''' </summary>
     Dim objSaveShipment As New SaveShipment
     ''' <summary>
@@ -467,6 +467,7 @@ Public Class UPS_Process
                         ' Any exception between the tracking lookup and SaveShipment
                         ' goes to the outer handler, so the batch row is left unchanged even
                         ' though the gateway returned a tracking number.
+                        objSaveShipment = New SaveShipment
                         objSaveShipment.BatchAutoID = d("ID")
 
                         If IsDBNull(d("REQUESTNO")) = False Then
