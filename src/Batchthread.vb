@@ -148,8 +148,8 @@ Public Class BatchCancel
                 shipviaobj.shipviacode = shipcarrier
             End If
 
-            ' The procedure runs on its own connection, opened below, apart from the lookup
-            ' connection.
+            ' The procedure runs on its own connection, opened below and closed once its rows are
+            ' read, apart from the lookup connection.
             Dim BatchCon As New SqlConnection(ConString)
             Dim batchCmd As New SqlCommand
             Dim shipdata As New DataSet
@@ -202,6 +202,7 @@ Public Class BatchCancel
             Dim batchDt As DataTable
             Dim batchadp As New SqlDataAdapter(batchCmd)
             batchadp.Fill(shipdata)
+            BatchCon.Close()
             master = shipdata
             Dim shipdate As String = master.Tables(0).Rows(0).Item("SHIPDATE")
             ReDim Preserve threads(master.Tables(0).Rows.Count)
@@ -263,6 +264,8 @@ Public Class BatchCancel
             End If
         Catch ex As Exception
 
+        Finally
+            con.Close()
         End Try
 
     End Sub

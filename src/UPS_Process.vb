@@ -60,7 +60,7 @@ Public Class UPS_Process
             Dim freight As String
             Dim trackno As String
             ' A new connection is built on each call from the current connectionstring, replacing
-            ' the field's earlier instance.
+            ' the field's earlier instance, and is closed when the call ends.
             shippingcon = New SqlClient.SqlConnection(connectionstring)
             ' A failed open is ignored. Fill opens a closed connection itself and closes it again,
             ' so a connection problem surfaces there and is swallowed by the handler around the
@@ -684,6 +684,8 @@ Public Class UPS_Process
 
         Catch ex As Exception
 
+        Finally
+            shippingcon.Close()
         End Try
         ' This runs once per call whatever the outcome, because every exception is caught above.
         ' It counts attempts, not successful shipments.
