@@ -18,8 +18,8 @@ Public Class Batch
     Dim objSaveShipment As New SaveShipment
 
     ''' <summary>
-    ''' Any exception not caught inside ends the run without a message. Threads already started keep
-    ''' running, because only some of them are ever joined.
+    ''' Any exception not caught inside ends the run and prints its message. Threads already started
+    ''' keep running, because only some of them are ever joined.
     ''' </summary>
     Public Sub statBatch()
         Dim batchid As String = String.Empty
@@ -422,6 +422,7 @@ LastBlock:
             Else
             End If
         Catch ex As Exception
+            Console.WriteLine("Error in batch " & batchid & ": " & ex.Message)
         End Try
 
     End Sub

@@ -154,8 +154,8 @@ Public Class BatchCancel
             Dim batchCmd As New SqlCommand
             Dim shipdata As New DataSet
 
-            ' A missing tag here throws into the outer Catch, which ends the job silently before
-            ' any parcel is voided.
+            ' A missing tag here throws into the outer Catch, which prints the error and ends the
+            ' job before any parcel is voided.
             Dim OPERATION As String = xml.GetElementsByTagName("OPERATION")(0).InnerText.Trim()
             Dim BATCH_DESC As String = xml.GetElementsByTagName("BATCHDESC")(0).InnerText.Trim()
             Dim BATCH_SOURCE As String = xml.GetElementsByTagName("BATCHSRC")(0).InnerText.Trim()
@@ -263,7 +263,7 @@ Public Class BatchCancel
                 Next
             End If
         Catch ex As Exception
-
+            Console.WriteLine("Error in cancel batch " & fBathcID & ": " & ex.Message)
         Finally
             con.Close()
         End Try

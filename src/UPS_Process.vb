@@ -671,7 +671,7 @@ Public Class UPS_Process
                         Console.WriteLine("Updated at ID " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString())
 
                     Catch ex As Exception
-
+                        Console.WriteLine("Update failed at ID " & d("ID").ToString() & " with tracking number " & trackno & ": " & ex.Message)
                     End Try
 
                 End If

@@ -818,7 +818,7 @@ Public Class WMS_UPS
                     cmd1.ExecuteNonQuery()
                     shippingcon.Close()
                 Catch ex As Exception
-
+                    Console.WriteLine("Update failed for batch " & d("batchno").ToString() & " with tracking number " & trackno & ": " & ex.Message)
                 End Try
             End If
         Catch ex As Exception

@@ -136,4 +136,13 @@ Public Class UpsJobTests
         Assert.DoesNotContain("Entered in Cancel method", output)
         Assert.InRange(Text.RegularExpressions.Regex.Matches(output, "Error in reading xml").Count, 1, 3)
     End Sub
+
+    <Theory>
+    <InlineData("SHIP", "Error in batch B72: ")>
+    <InlineData("CANCEL", "Error in cancel batch B72: ")>
+    Public Sub RequestMissingATagPrintsTheBatchError(ByVal operation As String, ByVal printedError As String)
+        Dim output As String = db.RunProgram(StandIns.Request(operation, "B72", "P72", False).Replace("<BATCHDESC></BATCHDESC>", ""),
+                                             Function(request, printed) printed.Contains(printedError))
+        Assert.Contains(printedError, output)
+    End Sub
 End Class
