@@ -879,7 +879,8 @@ Public Class WMS_UPS
             xmlstr = xmlstr + "<PWC>"
             xmlstr = xmlstr + "<OriginalResponseRequired>1</OriginalResponseRequired>"
             xmlstr = xmlstr + "<PrinterID></PrinterID>"
-            xmlstr = xmlstr + "<URL>https://wwwcie.ups.com/webservices/Void</URL>"
+            ' The UPS endpoint for the void comes from account.UPSURL, as the ship's does.
+            xmlstr = xmlstr + "<URL>" & account.UPSURL & "</URL>"
             xmlstr = xmlstr + "<ProxyAddress></ProxyAddress>"
             xmlstr = xmlstr + "<PortNo></PortNo>"
             xmlstr = xmlstr + "<NetWorkID></NetWorkID>"
