@@ -474,9 +474,11 @@ Public Class WMS_UPS
             ups_Epl = ups_Epl & "<SIZE>20</SIZE>"
             ups_Epl = ups_Epl & "<STYLE>BOLD</STYLE>"
             ups_Epl = ups_Epl & "</FONT>"
-            ' The same literal is printed as text here, encoded as the barcode below and sent,
-            ' wrapped in asterisks, as ASN on the packing slip. Change all three together.
-            ups_Epl = ups_Epl & "<VALUE>00001719210002873894</VALUE>"
+            ' The same ASN is printed as text here, encoded as the barcode below and sent, wrapped
+            ' in asterisks, as ASN on the packing slip. Its last ten digits are the batch row's ID,
+            ' so each shipment has its own.
+            Dim asn As String = "0000171921" & CLng(d("ID")).ToString("D10")
+            ups_Epl = ups_Epl & "<VALUE>" & asn & "</VALUE>"
             ups_Epl = ups_Epl & "<X>240</X>"
             ups_Epl = ups_Epl & "<Y>960</Y>"
             ups_Epl = ups_Epl & "</PWC>"
@@ -484,7 +486,7 @@ Public Class WMS_UPS
             
             ups_Epl = ups_Epl & "<PWC>"
             ups_Epl = ups_Epl & "<TYPE>BARCODE</TYPE>"
-            ups_Epl = ups_Epl & "<VALUE>00001719210002873894</VALUE>"
+            ups_Epl = ups_Epl & "<VALUE>" & asn & "</VALUE>"
             ups_Epl = ups_Epl & "<X>40</X>"
             ups_Epl = ups_Epl & "<Y>1000</Y>"
             ups_Epl = ups_Epl & "<WIDTH>700</WIDTH>"
@@ -526,7 +528,7 @@ Public Class WMS_UPS
             xmlstr = xmlstr & "<SHIPPINGHANDLING>0.00</SHIPPINGHANDLING>"
             xmlstr = xmlstr & "<SALESTAX></SALESTAX>"
             xmlstr = xmlstr & "<SHIPMENTTOTAL></SHIPMENTTOTAL>"
-            xmlstr = xmlstr & "<ASN>*00001719210002873894*</ASN>"
+            xmlstr = xmlstr & "<ASN>*" & asn & "*</ASN>"
             xmlstr = xmlstr & "<RETURNBARCODE>*022319508101198*</RETURNBARCODE>"
             xmlstr = xmlstr & "<PACKAGES>"
             xmlstr = xmlstr & "<ITEMS>"
