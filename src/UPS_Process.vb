@@ -371,12 +371,12 @@ Public Class UPS_Process
                 ' so nothing is logged, saved or updated.
                 objhttpwrs.AllowAutoRedirect = False
                 objhttpwrs.Method = "POST"
-                objhttpwrs.ContentType = "text/xml"
+                objhttpwrs.ContentType = "text/xml; charset=utf-8"
                 Dim requestStreams As Stream = objhttpwrs.GetRequestStream()
                 Dim ByteSend As Byte()
-                ' Encoding.Default is the machine's ANSI code page, and the content type names no
-                ' charset. Characters outside that code page do not reach the gateway unchanged.
-                ByteSend = Encoding.Default.GetBytes(finalstr)
+                ' The body is UTF-8, as the content type says, so names and addresses reach the
+                ' gateway unchanged whatever the machine's code page.
+                ByteSend = Encoding.UTF8.GetBytes(finalstr)
                 requestStreams.Write(ByteSend, 0, ByteSend.Length)
                 ' The request stream is closed before GetResponse so the buffered body is complete
                 ' when the request is sent.

@@ -185,8 +185,8 @@ Public Class WMS_FEDEX
         Dim req As HttpWebRequest = HttpWebRequest.Create(shippingurl)
         req.AllowAutoRedirect = False
         req.Method = "POST"
-        req.ContentType = "text/xml"
-        Dim XMLBytes As Byte() = Encoding.Default.GetBytes(xmlstr)
+        req.ContentType = "text/xml; charset=utf-8"
+        Dim XMLBytes As Byte() = Encoding.UTF8.GetBytes(xmlstr)
         Using reqStream As Stream = req.GetRequestStream()
             reqStream.Write(XMLBytes, 0, XMLBytes.Length)
         End Using

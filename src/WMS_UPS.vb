@@ -737,13 +737,11 @@ Public Class WMS_UPS
             ' catch ends the call with the same result.
             req.AllowAutoRedirect = False
             req.Method = "POST"
-            req.ContentType = "text/xml"
+            req.ContentType = "text/xml; charset=utf-8"
 
             Dim reqStream As Stream = req.GetRequestStream()
-            ' Encoding.Default is the machine's ANSI code page, and the body has no encoding
-            ' declaration. Non-ASCII characters in names or addresses therefore go out as that
-            ' code page's bytes.
-            Dim XMLBytes As Byte() = Encoding.Default.GetBytes(xmlstr)
+            ' The body is UTF-8, as the content type says, whatever the machine's code page.
+            Dim XMLBytes As Byte() = Encoding.UTF8.GetBytes(xmlstr)
             reqStream.Write(XMLBytes, 0, XMLBytes.Length)
             reqStream.Close()
 
@@ -940,10 +938,10 @@ Public Class WMS_UPS
 
             req.AllowAutoRedirect = False
             req.Method = "POST"
-            req.ContentType = "text/xml"
+            req.ContentType = "text/xml; charset=utf-8"
 
             Dim reqStream As Stream = req.GetRequestStream()
-            Dim XMLBytes As Byte() = Encoding.Default.GetBytes(xmlstr)
+            Dim XMLBytes As Byte() = Encoding.UTF8.GetBytes(xmlstr)
             reqStream.Write(XMLBytes, 0, XMLBytes.Length)
             reqStream.Close()
 
