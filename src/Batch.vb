@@ -269,6 +269,7 @@ Public Class Batch
             cmd1.Connection.Open()
             Dim sqlAdp1 As New SqlDataAdapter(cmd1)
             sqlAdp1.Fill(ds1)
+            con1.Close()
             Dataset2 = ds1
             Dim STRSHIPDATE As String = ds1.Tables(0).Rows(0)("SHIPDATE")
             Dim oThrd As Thread() = Nothing
@@ -423,6 +424,8 @@ LastBlock:
             End If
         Catch ex As Exception
             Console.WriteLine("Error in batch " & batchid & ": " & ex.Message)
+        Finally
+            con.Close()
         End Try
 
     End Sub
@@ -441,11 +444,14 @@ LastBlock:
         If con.State = ConnectionState.Closed Then
             con.Open()
         End If
-        cmd = New SqlCommand(strSql, con)
-        ' Nothing becomes an empty string before binding, so both parameters always carry a value.
-        cmd.Parameters.AddWithValue("@ERROR_DESC", If(strErrorMessage, String.Empty))
-        cmd.Parameters.AddWithValue("@ID", If(ID, String.Empty))
-        cmd.ExecuteNonQuery()
-        con.Close()
+        Try
+            cmd = New SqlCommand(strSql, con)
+            ' Nothing becomes an empty string before binding, so both parameters always carry a value.
+            cmd.Parameters.AddWithValue("@ERROR_DESC", If(strErrorMessage, String.Empty))
+            cmd.Parameters.AddWithValue("@ID", If(ID, String.Empty))
+            cmd.ExecuteNonQuery()
+        Finally
+            con.Close()
+        End Try
     End Sub
 End Class

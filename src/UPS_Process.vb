@@ -397,6 +397,8 @@ Public Class UPS_Process
                     ' naming another encoding.
                     Dim readStream As New StreamReader(resStreams)
                     Dim xmlresponse As String = readStream.ReadToEnd()
+                    ' Closing the reader frees the connection for the next request to the gateway.
+                    readStream.Close()
                     Dim xmldoc As New XmlDocument
                     ' A body that is not XML throws XmlException here, not WebException. It is not
                     ' logged and ends the call through the outer handler.
@@ -675,6 +677,7 @@ Public Class UPS_Process
                     End Try
 
                 End If
+                responseXML.Close()
             Catch ex As WebException
 
                 ' ex.Status is concatenated as its numeric value, e.g. 2 for ConnectFailure. Web

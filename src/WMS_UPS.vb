@@ -821,8 +821,11 @@ Public Class WMS_UPS
                     Console.WriteLine("Update failed for batch " & d("batchno").ToString() & " with tracking number " & trackno & ": " & ex.Message)
                 End Try
             End If
+            resp.Close()
         Catch ex As Exception
 
+        Finally
+            shippingcon.Close()
         End Try
     End Sub
 
@@ -1035,8 +1038,11 @@ Public Class WMS_UPS
                 End Try
 
             End If
+            resp.Close()
         Catch ex As Exception
 
+        Finally
+            shippingcon.Close()
         End Try
     End Sub
 End Class
