@@ -43,7 +43,7 @@ Public Class Batch
             SupplierfromXML = xml.GetElementsByTagName("ISSUPPIER").Item(0).InnerText
             SUPPLIER_PLANTID = xml.GetElementsByTagName("SUPPLIER_PLANTID").Item(0).InnerText
         Catch ex As Exception
-            Console.WriteLine("exception in getting batch,plantid,shipping url", ex.Message.ToString())
+            Console.WriteLine("exception in getting batch,plantid,shipping url " & ex.Message.ToString())
         End Try
         Try
             ' Open failures are only logged. The queries below are still tried, because Fill opens
@@ -299,10 +299,8 @@ Public Class Batch
                         CarrierName = Dataset2.Tables(0).Rows(i)("CARRIER").ToString()
                         SERVICE = Dataset2.Tables(0).Rows(i)("SERVICE").ToString()
 
-                        ' A failed lookup is swallowed, and DatasetPlant keeps its previous value.
-                        ' On the first row that value is the DataSet from the start, which has no
-                        ' tables. Tables(0) below then throws, and the row is skipped without an
-                        ' error being recorded.
+                        ' A failed lookup records the same error on the row as a missing service
+                        ' level, and the row is skipped.
                         Try
                             If SupplierfromXML.ToUpper = "TRUE" Then
                                 ' The service level is matched through the batch's first
@@ -329,6 +327,8 @@ Public Class Batch
                             DatasetPlant = New DataSet()
                             SqlAdapter1.Fill(DatasetPlant)
                         Catch ex As Exception
+                            UpdateErrorInfo(Dataset2.Tables(0).Rows(i)("ID").ToString(), "Unable to get service level code")
+                            GoTo LastBlock
                         End Try
 
                         ' With no matching service level, the error text is stored on the shipment

@@ -121,8 +121,9 @@ Public Class SaveShipment
     ''' <summary>
     ''' Runs in a fixed order: read the max package ID, insert the package (yields HandlingUnit),
     ''' insert its item, insert the shipment (yields ECSShippingNo), then update the batch row, the
-    ''' package and the ship request and save documents. Each step has its own connection and empty
-    ''' Catch, so a failed step is skipped silently and later steps still run.
+    ''' package and the ship request and save documents. Each step has its own connection and
+    ''' Catch, so a failed step is skipped and later steps still run; a failed package or shipment
+    ''' insert is printed.
     ''' </summary>
     Public Sub SaveShipment()
         ' str is captured from connectionstring at construction, when it is still empty.
@@ -171,6 +172,7 @@ Public Class SaveShipment
                 HandlingUnit = sqlPackParm.Value.ToString
             End Using
         Catch ex As Exception
+            Console.WriteLine("Package not saved for delivery " & DELIVERY_NUM & ": " & ex.Message)
         End Try
         Try
             Using cn1 As New SqlConnection(str)
@@ -472,6 +474,7 @@ Public Class SaveShipment
             End If
             'End
         Catch ex As Exception
+            Console.WriteLine("Shipment not saved for delivery " & DELIVERY_NUM & ": " & ex.Message)
         End Try
 
     End Sub

@@ -92,8 +92,8 @@ Public Class WMS_UPS
 
     ''' <summary>
     ''' Sends one shipment request for row d through the gateway at shippingurl, then writes
-    ''' tracking number, freight and status back to every row of its batch. All failures are caught,
-    ''' and nothing reports them to the caller.
+    ''' tracking number, freight and status back to every row of its batch. All failures are caught
+    ''' and printed; none is thrown to the caller.
     ''' </summary>
     Public Sub processShipment_SOAP()
 
@@ -823,7 +823,7 @@ Public Class WMS_UPS
             End If
             resp.Close()
         Catch ex As Exception
-
+            Console.WriteLine("UPS shipment failed: " & ex.Message)
         Finally
             shippingcon.Close()
         End Try
