@@ -244,12 +244,12 @@ Public Class Batch
                 cmd1.Parameters.AddWithValue("@PLANT_ID", XPLANTIDfromXML)
             End If
             If Fromdate.Length > 0 Then
-                ' Start of day is appended to the from date and 23:59:00.000 to the to date. Times
-                ' after 23:59:00 on the last day fall outside the range.
+                ' Start of day is appended to the from date and 23:59:59.997, the day's last
+                ' SQL Server datetime, to the to date.
                 cmd1.Parameters.AddWithValue("@FROMDATE", Fromdate & " 00:00:00.000")
             End If
             If Todate.Length > 0 Then
-                cmd1.Parameters.AddWithValue("@TODATE", Todate & " 23:59:00.000")
+                cmd1.Parameters.AddWithValue("@TODATE", Todate & " 23:59:59.997")
             End If
             If batchid.Length > 0 Then
                 cmd1.Parameters.AddWithValue("@BATCH_ID", batchid)
@@ -271,12 +271,12 @@ Public Class Batch
             sqlAdp1.Fill(ds1)
             con1.Close()
             Dataset2 = ds1
-            Dim STRSHIPDATE As String = ds1.Tables(0).Rows(0)("SHIPDATE")
             Dim oThrd As Thread() = Nothing
             ' Slots are indexed by row number, one per result row plus one spare.
             ReDim Preserve oThrd(Dataset2.Tables(0).Rows.Count)
             Console.WriteLine("The total number of records to process are - " & Dataset2.Tables(0).Rows.Count.ToString())
             If Dataset2.Tables(0).Rows.Count > 0 Then
+                Dim STRSHIPDATE As String = ds1.Tables(0).Rows(0)("SHIPDATE").ToString()
                 Dim oThrdStart As ThreadStart() = Nothing
                 ReDim Preserve oThrdStart(Dataset2.Tables(0).Rows.Count)
                 Dim oThrdClnt As Thread() = Nothing

@@ -179,7 +179,7 @@ Public Class BatchCancel
                 batchCmd.Parameters.AddWithValue("@FROMDATE", fromDate & " 00:00:00.000")
             End If
             If toDate.Length > 0 Then
-                batchCmd.Parameters.AddWithValue("@TODATE", toDate & " 23:59:00.000")
+                batchCmd.Parameters.AddWithValue("@TODATE", toDate & " 23:59:59.997")
             End If
             If fBathcID.Length > 0 Then
                 batchCmd.Parameters.AddWithValue("@BATCH_ID", fBathcID)
@@ -204,9 +204,9 @@ Public Class BatchCancel
             batchadp.Fill(shipdata)
             BatchCon.Close()
             master = shipdata
-            Dim shipdate As String = master.Tables(0).Rows(0).Item("SHIPDATE")
             ReDim Preserve threads(master.Tables(0).Rows.Count)
             If master.Tables(0).Rows.Count > 0 Then
+                Dim shipdate As String = master.Tables(0).Rows(0).Item("SHIPDATE").ToString()
                 For i As Integer = 0 To master.Tables(0).Rows.Count - 1
                     ' Errors are caught per row, so one failed void does not stop the rest of the
                     ' batch.

@@ -1022,10 +1022,10 @@ Public Class WMS_UPS
                     ' Only a void the gateway answered without an error cancels the shipment row.
                     If status <> "Cancelled" Then Exit Try
                     Dim void_str As String
-                    ' Date.Now is concatenated as text in the current culture's format, so SQL
-                    ' Server has to parse that format under its own date settings.
-                    void_str = "UPDATE MIVEREL_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE='" & Date.Now & "', UPDATED_ON='" & Date.Now & "'  WHERE SHIPPING_NUM=@shippingnum and PLANT_ID=@plantid and COMPANY_ID=@companyid"
+                    ' Date.Now goes as a date parameter, so no culture's text format is involved.
+                    void_str = "UPDATE MIVEREL_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE=@now, UPDATED_ON=@now  WHERE SHIPPING_NUM=@shippingnum and PLANT_ID=@plantid and COMPANY_ID=@companyid"
                     Dim cmd As New SqlClient.SqlCommand(void_str, shippingcon)
+                    cmd.Parameters.AddWithValue("@now", Date.Now)
                     ' The shipment row is found by ECS_SHIPPINGNO, PLANT_ID and CUSTOMER_ID from
                     ' d; CUSTOMER_ID fills the COMPANY_ID filter.
                     cmd.Parameters.AddWithValue("@shippingnum", d("ECS_SHIPPINGNO"))
