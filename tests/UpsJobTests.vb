@@ -92,7 +92,7 @@ Public Class UpsJobTests
     End Sub
 
     <Fact>
-    Public Sub OtherOperationIsRemovedAndRequestWithoutOperationStays()
+    Public Sub OtherOperationIsRemovedAndRequestWithoutOperationOrWithLockedFileStaysWithoutRunning()
         db.SeedPlant("P70", "B70", "XCARRIER_")
         db.Exec("delete from XCARRIER_SERVICELEVEL where PLANT_ID = @p0", "P70")
         db.SeedShipmentRow("XCARRIER_BATCH_SHIPMENTS", 701, "B70", "P70", "UPS", 2, "10001")
