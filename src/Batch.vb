@@ -27,12 +27,8 @@ Public Class Batch
         Dim XPLANTIDfromXML As String = String.Empty
         Dim SUPPLIER_PLANTID As String = String.Empty
 
-        XPLANTIDfromXML = String.Empty
-        SupplierfromXML = String.Empty
-
         ' The batch's own queries use the caller's database, as its threads do.
-        Dim conStr As String = connectionstring
-        Dim con As SqlConnection = New SqlConnection(conStr)
+        Dim con As SqlConnection = New SqlConnection(connectionstring)
         Console.WriteLine("Connection string is " & connectionstring)
         Try
             ' Tags are read in this order. A missing tag throws and stops the reads at that point,
@@ -213,7 +209,7 @@ Public Class Batch
             End If
 
             '--------------------
-            Dim con1 As New SqlConnection(conStr)
+            Dim con1 As New SqlConnection(connectionstring)
             Dim cmd1 As New SqlCommand
             Dim ds1 As New DataSet
             Dim BatchSource As String
@@ -271,9 +267,6 @@ Public Class Batch
             sqlAdp1.Fill(ds1)
             con1.Close()
             Dataset2 = ds1
-            Dim oThrd As Thread() = Nothing
-            ' Slots are indexed by row number, one per result row plus one spare.
-            ReDim Preserve oThrd(Dataset2.Tables(0).Rows.Count)
             Console.WriteLine("The total number of records to process are - " & Dataset2.Tables(0).Rows.Count.ToString())
             If Dataset2.Tables(0).Rows.Count > 0 Then
                 Dim STRSHIPDATE As String = ds1.Tables(0).Rows(0)("SHIPDATE").ToString()
@@ -290,10 +283,8 @@ Public Class Batch
                 Dim m As Integer = 1
                 For i As Integer = 0 To Dataset2.Tables(0).Rows.Count - 1
                     Try
-                        Dim Errormsg As String = String.Empty
                         Dim CarrierName As String = String.Empty
                         Dim SERVICE As String = String.Empty
-                        Dim PACKAGETYPE As String = String.Empty
                         Dim ID As String = String.Empty
 
                         CarrierName = Dataset2.Tables(0).Rows(i)("CARRIER").ToString()
@@ -334,8 +325,7 @@ Public Class Batch
                         ' With no matching service level, the error text is stored on the shipment
                         ' row and no thread is started for it.
                         If DatasetPlant.Tables(0).Rows.Count = 0 Then
-                            Errormsg = "Unable to get service level code"
-                            UpdateErrorInfo(Dataset2.Tables(0).Rows(i)("ID").ToString(), Errormsg)
+                            UpdateErrorInfo(Dataset2.Tables(0).Rows(i)("ID").ToString(), "Unable to get service level code")
                             GoTo LastBlock
                         End If
 
@@ -420,7 +410,6 @@ Public Class Batch
 ' Rows that fail the service lookup jump here and go straight to the next row.
 LastBlock:
                 Next
-            Else
             End If
         Catch ex As Exception
             Console.WriteLine("Error in batch " & batchid & ": " & ex.Message)

@@ -23,13 +23,11 @@ Public Class BatchCancel
 
     Public Sub statBatchCancel()
 
-        Dim threads() As Thread
         Dim fromDate As String
         Dim toDate As String
         Dim fBathcID As String
 
-        Dim ConString As String = connectionstring
-        Dim con As New SqlConnection(ConString)
+        Dim con As New SqlConnection(connectionstring)
 
         ' These three tags are read outside any Try, so a missing BATCHID, PLANTID or
         ' SHIPPINGENGINE_URL element throws out of this method to the caller.
@@ -150,7 +148,7 @@ Public Class BatchCancel
 
             ' The procedure runs on its own connection, opened below and closed once its rows are
             ' read, apart from the lookup connection.
-            Dim BatchCon As New SqlConnection(ConString)
+            Dim BatchCon As New SqlConnection(connectionstring)
             Dim batchCmd As New SqlCommand
             Dim shipdata As New DataSet
 
@@ -199,12 +197,10 @@ Public Class BatchCancel
             batchCmd.Parameters.AddWithValue("@STATUS", "Shipped")
             batchCmd.Parameters.AddWithValue("@OPERATION", "BACKGROUNDJOB")
             batchCmd.Connection.Open()
-            Dim batchDt As DataTable
             Dim batchadp As New SqlDataAdapter(batchCmd)
             batchadp.Fill(shipdata)
             BatchCon.Close()
             master = shipdata
-            ReDim Preserve threads(master.Tables(0).Rows.Count)
             If master.Tables(0).Rows.Count > 0 Then
                 Dim shipdate As String = master.Tables(0).Rows(0).Item("SHIPDATE").ToString()
                 For i As Integer = 0 To master.Tables(0).Rows.Count - 1

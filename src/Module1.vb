@@ -51,15 +51,11 @@ Module Module1
                     ' A request with no OPERATION element throws here, before the delete, so the
                     ' file is still there on the next pass.
                     method = doc.GetElementsByTagName("OPERATION")(0).InnerText
-                    Try
-                        ' The request is already loaded into doc, so the file is deleted before
-                        ' the batch runs. This keeps the next pass from picking up the same
-                        ' request. A failed delete goes to the handler below, so the request does
-                        ' not run until its file can be removed.
-                        System.IO.File.Delete("c:\Shipping\ECS\Request\BatchProcess.xml")
-                    Catch ex As Exception
-                        Throw
-                    End Try
+                    ' The request is already loaded into doc, so the file is deleted before
+                    ' the batch runs. This keeps the next pass from picking up the same
+                    ' request. A failed delete goes to the handler below, so the request does
+                    ' not run until its file can be removed.
+                    System.IO.File.Delete("c:\Shipping\ECS\Request\BatchProcess.xml")
                     ' The operation match ignores case. Any other value does nothing, and its file
                     ' is already gone.
                     If method.ToUpper = "SHIP" Then
@@ -88,8 +84,7 @@ Module Module1
     End Sub
 
     Private Sub TaskBarProcess()
-        Dim menuItem1 As New System.Windows.Forms.MenuItem
-        menuItem1 = New System.Windows.Forms.MenuItem("Stop Process", New System.EventHandler(AddressOf Menu_OnExit))
+        Dim menuItem1 As New System.Windows.Forms.MenuItem("Stop Process", New System.EventHandler(AddressOf Menu_OnExit))
         contextmenu.MenuItems.Add(menuItem1)
 
         notify = New System.Windows.Forms.NotifyIcon()

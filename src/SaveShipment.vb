@@ -134,8 +134,6 @@ Public Class SaveShipment
         Dim MaxPackID As Integer = GetMAXPackID()
         'Save Package Header
         Dim NewConn As New SqlConnection(str)
-        Dim cmdPack As New SqlCommand
-        Dim dsPack As New DataSet
         Try
             Using NewConn
                 Dim cmSavePackage As New SqlCommand
@@ -387,7 +385,6 @@ Public Class SaveShipment
                 ' request and documents are updated independently of one another.
                 Dim cn As New SqlConnection(str)
                 Dim cmShipment As New SqlCommand
-                Dim rowsAffect As Integer = 0
                 Dim sqlstr As String = String.Empty
                 Try
                     Using cn
@@ -484,8 +481,6 @@ Public Class SaveShipment
     ''' </summary>
     Public Function GetMAXPackID() As Integer
         Dim Newcon As New SqlConnection(str)
-        Dim NewCmd As New SqlCommand
-        Dim da As New SqlDataAdapter
         Dim MaxPackID As Integer = 0
         Dim strQuery As String = String.Empty
         Try
@@ -498,7 +493,6 @@ Public Class SaveShipment
 
                 Dim NewSqlCmd As New SqlCommand(strQuery, Newcon)
                 Newcon.Open()
-                NewSqlCmd.Connection = Newcon
                 NewSqlCmd.CommandType = CommandType.Text
                 Dim NewSqlDR As SqlDataReader = NewSqlCmd.ExecuteReader()
                 If NewSqlDR.HasRows Then
@@ -556,7 +550,6 @@ Public Class SaveShipment
                     For Each xmlnode2 As XmlElement In documentURLS
                         Dim cn1 As New SqlConnection(str)
                         Dim cmdDocpath As New SqlCommand
-                        Dim strDocURL As String = String.Empty
                         Using cn1
                             cn1.Open()
                             cmdDocpath.Connection = cn1

@@ -53,7 +53,6 @@ Public Class UPS_Process
             Dim xmlupdate As String = ""
             Dim finalstr As String = ""
             Dim weight As String = "1.0"
-            Dim dimweight As String
             Dim length As String = ""
             Dim width As String = ""
             Dim height As String = ""
@@ -392,7 +391,6 @@ Public Class UPS_Process
                 responseXML = objhttpwrs.GetResponse()
                 If responseXML.StatusCode = HttpStatusCode.OK Then
                     Dim resStreams As Stream = responseXML.GetResponseStream()
-                    Dim encode As Encoding = Encoding.GetEncoding("utf-8")
                     ' StreamReader decodes as UTF-8 unless the body starts with a byte order mark
                     ' naming another encoding.
                     Dim readStream As New StreamReader(resStreams)
@@ -425,7 +423,6 @@ Public Class UPS_Process
                     End Try
 
                     freight = ""
-                    dimweight = ""
                     trackno = ""
                     Dim responsestatus As String = ""
                     ' GetElementsByTagName matches the qualified name, so an element called Error
@@ -668,7 +665,7 @@ Public Class UPS_Process
                         ' batchno is always sent as a string.
                         xcmd.Parameters.AddWithValue("@id", d("ID"))
 
-                        Dim ares As Integer = xcmd.ExecuteNonQuery
+                        xcmd.ExecuteNonQuery()
                         shippingcon.Close()
                         Console.WriteLine("Updated at ID " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString())
 

@@ -48,10 +48,8 @@ Public Class WMS_UPS
     ''' </summary>
     Public Function getDate(ByVal sdate As String)
 
-        Dim gDate As String = sdate
-
         Dim month, day, hr, min, sec, year As String
-        Dim mdy() As String = gDate.Split("/")
+        Dim mdy() As String = sdate.Split("/")
 
         year = mdy(2)
         month = mdy(0)
@@ -749,7 +747,6 @@ Public Class WMS_UPS
             resp = req.GetResponse()
             If resp.StatusCode = HttpStatusCode.OK Then
                 Dim str As Stream = resp.GetResponseStream()
-                Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim reader As New StreamReader(str)
                 Dim st As String = reader.ReadToEnd()
                 ' Closing the reader frees the connection for the next request to the gateway.
@@ -835,14 +832,6 @@ Public Class WMS_UPS
     ''' marks the matching shipment row cancelled. Failures are caught and not reported.
     ''' </summary>
     Public Sub voidShipment_SOAP()
-        Dim Xservice As String = ""        
-        Try
-            If service = "03" Then
-                Xservice = "UPS Ground"
-            End If
-        Catch ex As Exception
-
-        End Try
         shippingcon = New SqlClient.SqlConnection(connectionstring)
 
         Try
@@ -952,7 +941,6 @@ Public Class WMS_UPS
             resp = req.GetResponse()
             If resp.StatusCode = HttpStatusCode.OK Then
                 Dim str As Stream = resp.GetResponseStream()
-                Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim reader As New StreamReader(str)
                 Dim st As String = reader.ReadToEnd()
                 ' Closing the reader frees the connection for the next request to the gateway.
@@ -961,9 +949,7 @@ Public Class WMS_UPS
                 xmldoc.XmlResolver = Nothing
                 xmldoc.LoadXml(st)
 
-                Dim trackno, freight, status As String
-                trackno = ""
-                freight = ""
+                Dim status As String
                 status = ""
                 Dim ErrorNodes As XmlNodeList
                 Try
