@@ -39,7 +39,7 @@ Public Class Batch
             SupplierfromXML = xml.GetElementsByTagName("ISSUPPIER").Item(0).InnerText
             SUPPLIER_PLANTID = xml.GetElementsByTagName("SUPPLIER_PLANTID").Item(0).InnerText
         Catch ex As Exception
-            Console.WriteLine("exception in getting batch,plantid,shipping url " & ex.Message.ToString())
+            Console.WriteLine("exception in getting batch,plantid,shipping url " & ex.Message)
         End Try
         Try
             ' Open failures are only logged. The queries below are still tried, because Fill opens
@@ -48,7 +48,7 @@ Public Class Batch
                 con.Open()
             End If
         Catch ex As Exception
-            Console.WriteLine("error in opening connection " & ex.Message.ToString())
+            Console.WriteLine("error in opening connection " & ex.Message)
         End Try
 
         Try

@@ -77,7 +77,7 @@ Module Module1
                     Thread.Sleep(3000)
                 End If
             Catch ex As Exception
-                Console.WriteLine("Error in reading xml" & ex.Message.ToString)
+                Console.WriteLine("Error in reading xml" & ex.Message)
                 Thread.Sleep(3000)
             End Try
         Loop

@@ -584,7 +584,7 @@ Public Class SaveShipment
             writer.WriteLine(strLogText)
             writer.Close()
         Catch ex As Exception
-            Console.WriteLine("Exception in writing log" + ex.Message.ToString)
+            Console.WriteLine("Exception in writing log" + ex.Message)
         End Try
     End Sub
 End Class

@@ -679,7 +679,7 @@ Public Class UPS_Process
 
                 ' ex.Status is concatenated as its numeric value, e.g. 2 for ConnectFailure. Web
                 ' failures leave the batch row untouched, so it carries no error text.
-                Console.WriteLine("Web exception occured for " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString() & " Exception is " & ex.Message.ToString() & " Code is " & ex.Status)
+                Console.WriteLine("Web exception occured for " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString() & " Exception is " & ex.Message & " Code is " & ex.Status)
             End Try
 
         Catch ex As Exception
