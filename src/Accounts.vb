@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class Accounts
     Public FedExAccount As String = ""
-    Public FedExCSPCSPid As String = ""
+    Public FedExCSPUserid As String = ""
     Public FedExCSPPassword As String = ""
     Public FedExUserid As String = ""
     Public FedExPassword As String = ""

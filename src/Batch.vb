@@ -53,14 +53,14 @@ Public Class Batch
 
         Try
             'Get Plant Information
-            Dim strCSP1 As String = "select * from xcarrier_location where PLANT_ID=@PLANT_ID"
-            Dim SqlAdapter1 As SqlDataAdapter = New SqlDataAdapter(strCSP1, con)
+            Dim strQuery As String = "select * from xcarrier_location where PLANT_ID=@PLANT_ID"
+            Dim SqlAdapter1 As SqlDataAdapter = New SqlDataAdapter(strQuery, con)
             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@PLANT_ID", XPLANTIDfromXML)
             Dim Dataset2 As DataSet = New DataSet
-            Dim DatasetPlant As DataSet = New DataSet
+            Dim DatasetServiceLevel As DataSet = New DataSet
 
             SqlAdapter1.Fill(Dataset2)
-            Console.WriteLine("Query to get plant information" & strCSP1)
+            Console.WriteLine("Query to get plant information" & strQuery)
             Console.WriteLine("Plant info" & Dataset2.Tables(0).Rows.Count.ToString())
             If Dataset2.Tables(0).Rows.Count > 0 Then
                 Console.WriteLine("Company info" & Dataset2.Tables(0).Rows(0)("COMPANY").ToString())
@@ -112,8 +112,8 @@ Public Class Batch
             '----------------------------------------
 
             'Account Information
-            strCSP1 = "select * from xcarrier_carrier where PLANT_ID=@PLANT_ID  and carrier = 'FedEx'"
-            SqlAdapter1 = New SqlDataAdapter(strCSP1, con)
+            strQuery = "select * from xcarrier_carrier where PLANT_ID=@PLANT_ID  and carrier = 'FedEx'"
+            SqlAdapter1 = New SqlDataAdapter(strQuery, con)
             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@PLANT_ID", XPLANTIDfromXML)
             Dataset2 = New DataSet
             SqlAdapter1.Fill(Dataset2)
@@ -124,7 +124,7 @@ Public Class Batch
                 Catch ex As Exception
                 End Try
                 Try
-                    accountobj.FedExCSPCSPid = Dataset2.Tables(0).Rows(0)("CSP_USERID")
+                    accountobj.FedExCSPUserid = Dataset2.Tables(0).Rows(0)("CSP_USERID")
                 Catch ex As Exception
                 End Try
                 Try
@@ -153,8 +153,8 @@ Public Class Batch
                 objSaveShipment.CARRIER_ID = Dataset2.Tables(0).Rows(0)("CARRIERID")
             End If
 
-            strCSP1 = "select * from xcarrier_carrier where PLANT_ID=@PLANT_ID  and carrier = 'UPS'"
-            SqlAdapter1 = New SqlDataAdapter(strCSP1, con)
+            strQuery = "select * from xcarrier_carrier where PLANT_ID=@PLANT_ID  and carrier = 'UPS'"
+            SqlAdapter1 = New SqlDataAdapter(strQuery, con)
             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@PLANT_ID", XPLANTIDfromXML)
             Dataset2 = New DataSet
             SqlAdapter1.Fill(Dataset2)
@@ -185,8 +185,8 @@ Public Class Batch
             '-------------------------
 
             'Get Shipvia Codes
-            strCSP1 = "select * from XCARRIER_SERVICELEVEL where PLANT_ID=@PLANT_ID "
-            SqlAdapter1 = New SqlDataAdapter(strCSP1, con)
+            strQuery = "select * from XCARRIER_SERVICELEVEL where PLANT_ID=@PLANT_ID "
+            SqlAdapter1 = New SqlDataAdapter(strQuery, con)
             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@PLANT_ID", XPLANTIDfromXML)
             Dataset2 = New DataSet
             SqlAdapter1.Fill(Dataset2)
@@ -297,26 +297,26 @@ Public Class Batch
                                 ' The service level is matched through the batch's first
                                 ' CUSTOMER_ID, plus carrier and service name. Supplier batches
                                 ' look up that customer in the supplier batch table.
-                                strCSP1 = "select distinct CARRIERID,CARRIER,SERVICE_LEVEL_NAME as SERVICELEVEL_NAME,SERVICE_LEVEL_CODE" _
+                                strQuery = "select distinct CARRIERID,CARRIER,SERVICE_LEVEL_NAME as SERVICELEVEL_NAME,SERVICE_LEVEL_CODE" _
                                     & " from XCARRIER_SERVICELEVEL where " _
                                     & " COMPANY_ID=(select top 1 CUSTOMER_ID from xcarrier_supplier_batch where BATCH_ID=" _
                                     & "@BATCH_ID)and CARRIER=@CARRIER" _
                                     & " and SERVICE_LEVEL_NAME=@SERVICE"
 
                             Else
-                                strCSP1 = "select distinct CARRIERID,CARRIER,SERVICE_LEVEL_NAME as SERVICELEVEL_NAME,SERVICE_LEVEL_CODE" _
+                                strQuery = "select distinct CARRIERID,CARRIER,SERVICE_LEVEL_NAME as SERVICELEVEL_NAME,SERVICE_LEVEL_CODE" _
                                     + " from XCARRIER_SERVICELEVEL where " _
                                     & " COMPANY_ID=(select top 1 CUSTOMER_ID from xcarrier_batch where BATCH_ID=" _
                                     & "@BATCH_ID)and CARRIER=@CARRIER" _
                                     & " and SERVICE_LEVEL_NAME=@SERVICE"
                             End If
-                            Console.WriteLine("Query for Gtting Service level - " & strCSP1)
-                            SqlAdapter1 = New SqlDataAdapter(strCSP1, con)
+                            Console.WriteLine("Query for Gtting Service level - " & strQuery)
+                            SqlAdapter1 = New SqlDataAdapter(strQuery, con)
                             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@BATCH_ID", batchid)
                             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@CARRIER", Dataset2.Tables(0).Rows(i)("CARRIER").ToString())
                             SqlAdapter1.SelectCommand.Parameters.AddWithValue("@SERVICE", Dataset2.Tables(0).Rows(i)("SERVICE").ToString())
-                            DatasetPlant = New DataSet()
-                            SqlAdapter1.Fill(DatasetPlant)
+                            DatasetServiceLevel = New DataSet()
+                            SqlAdapter1.Fill(DatasetServiceLevel)
                         Catch ex As Exception
                             UpdateErrorInfo(Dataset2.Tables(0).Rows(i)("ID").ToString(), "Unable to get service level code")
                             GoTo LastBlock
@@ -324,7 +324,7 @@ Public Class Batch
 
                         ' With no matching service level, the error text is stored on the shipment
                         ' row and no thread is started for it.
-                        If DatasetPlant.Tables(0).Rows.Count = 0 Then
+                        If DatasetServiceLevel.Tables(0).Rows.Count = 0 Then
                             UpdateErrorInfo(Dataset2.Tables(0).Rows(i)("ID").ToString(), "Unable to get service level code")
                             GoTo LastBlock
                         End If
@@ -335,7 +335,7 @@ Public Class Batch
                             Console.WriteLine("Entered in FedEx carrier condition")
                             Dim objrequest As New WMS_FEDEX
                             objrequest.d = Dataset2.Tables(0).Rows(i)
-                            objrequest.s = DatasetPlant.Tables(0).Rows(0)
+                            objrequest.s = DatasetServiceLevel.Tables(0).Rows(0)
                             objrequest.service = SERVICE
                             ' plantadd and accountobj are the same instances for every thread.
                             ' Changing them while threads run affects all pending shipments.
@@ -373,7 +373,7 @@ Public Class Batch
                             Dim objups As New UPS_Process
 
                             objups.d = Dataset2.Tables(0).Rows(i)
-                            objups.s = DatasetPlant.Tables(0).Rows(0)
+                            objups.s = DatasetServiceLevel.Tables(0).Rows(0)
                             objups.service = SERVICE
                             objups.plant = plantadd
                             objups.account = accountobj

@@ -25,13 +25,13 @@ Public Class BatchCancel
 
         Dim fromDate As String
         Dim toDate As String
-        Dim fBathcID As String
+        Dim batchid As String
 
         Dim con As New SqlConnection(connectionstring)
 
         ' These three tags are read outside any Try, so a missing BATCHID, PLANTID or
         ' SHIPPINGENGINE_URL element throws out of this method to the caller.
-        fBathcID = xml.GetElementsByTagName("BATCHID")(0).InnerText.Trim()
+        batchid = xml.GetElementsByTagName("BATCHID")(0).InnerText.Trim()
         Dim PLANTID As String = xml.GetElementsByTagName("PLANTID")(0).InnerText
         shippingurl = xml.GetElementsByTagName("SHIPPINGENGINE_URL")(0).InnerText
 
@@ -69,7 +69,7 @@ Public Class BatchCancel
 
                 End Try
                 Try
-                    accountobj.FedExCSPCSPid = CStr(master.Tables(0).Rows(0).Item("CSP_USERID"))
+                    accountobj.FedExCSPUserid = CStr(master.Tables(0).Rows(0).Item("CSP_USERID"))
                 Catch ex As Exception
 
                 End Try
@@ -179,8 +179,8 @@ Public Class BatchCancel
             If toDate.Length > 0 Then
                 batchCmd.Parameters.AddWithValue("@TODATE", toDate & " 23:59:59.997")
             End If
-            If fBathcID.Length > 0 Then
-                batchCmd.Parameters.AddWithValue("@BATCH_ID", fBathcID)
+            If batchid.Length > 0 Then
+                batchCmd.Parameters.AddWithValue("@BATCH_ID", batchid)
             End If
             If BATCH_DESC.Length > 0 Then
                 batchCmd.Parameters.AddWithValue("@BATCH_DESC", BATCH_DESC)
@@ -230,7 +230,7 @@ Public Class BatchCancel
                             fedship.service = ""
                             fedship.plant = plantadd
                             fedship.account = accountobj
-                            fedship.fbatchid = fBathcID
+                            fedship.fbatchid = batchid
                             fedship.fPLANTID = PLANTID
                             fedship.connectionstring = connectionstring
                             fedship.shippingurl = shippingurl
@@ -245,7 +245,7 @@ Public Class BatchCancel
                             upsship.account = accountobj
                             upsship.connectionstring = connectionstring
                             upsship.shippingurl = shippingurl
-                            upsship.ubatchid = fBathcID
+                            upsship.ubatchid = batchid
                             upsship.uPLANTID = PLANTID
                             upsship.TrackingNo = TRACKING_ID
                             upsship.voidShipment_SOAP()
@@ -259,7 +259,7 @@ Public Class BatchCancel
                 Next
             End If
         Catch ex As Exception
-            Console.WriteLine("Error in cancel batch " & fBathcID & ": " & ex.Message)
+            Console.WriteLine("Error in cancel batch " & batchid & ": " & ex.Message)
         Finally
             con.Close()
         End Try

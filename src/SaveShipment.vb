@@ -3,14 +3,14 @@ Imports System.Xml
 Imports System.IO
 Imports System.Data
 ''' <summary>
-''' Caller fills the public shipment fields, connectionstring, BatchAutoID and XMLForDcos, then
+''' Caller fills the public shipment fields, connectionstring, BatchAutoID and XMLForDocs, then
 ''' calls SaveShipment once. ECSShippingNo and HandlingUnit are outputs that SaveShipment writes
 ''' back to this instance.
 ''' </summary>
 Public Class SaveShipment
     Public connectionstring As String = String.Empty
     Public str As String = connectionstring
-    Public XMLForDcos As XmlDocument
+    Public XMLForDocs As XmlDocument
     Public ISSupplier As String = String.Empty
     Public ECSShippingNo As Integer = 0
     Public BatchAutoID As Integer = 0
@@ -465,9 +465,9 @@ Public Class SaveShipment
                     End Using
                 Catch ex As Exception
                 End Try
-                ' XMLForDcos must be set before SaveShipment runs. A Nothing document throws
+                ' XMLForDocs must be set before SaveShipment runs. A Nothing document throws
                 ' inside SaveDocuments and is caught there, so no document rows are written.
-                Call SaveDocuments(XMLForDcos)
+                Call SaveDocuments(XMLForDocs)
             End If
             'End
         Catch ex As Exception

@@ -636,7 +636,7 @@ Public Class UPS_Process
                         objSaveShipment.str = connectionstring
                         objSaveShipment.ISSupplier = IsSupplier
                         objSaveShipment.SUPPLIER_PLANTID = SUPPLIER_PLANTID
-                        objSaveShipment.XMLForDcos = xmldoc
+                        objSaveShipment.XMLForDocs = xmldoc
                         objSaveShipment.SaveShipment()
 
                     End If

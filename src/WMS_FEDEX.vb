@@ -146,14 +146,14 @@ Public Class WMS_FEDEX
             .DISCOUNT_FREIGHT = freight
             .connectionstring = connectionstring
             .SUPPLIER_PLANTID = SUPPLIER_PLANTID
-            .XMLForDcos = answer
+            .XMLForDocs = answer
             .SaveShipment()
         End With
     End Sub
 
     ''' <summary>Web authentication (parent and user), client detail and version of both requests.</summary>
     Private Function Credentials() As String
-        Return "<v:WebAuthenticationDetail><v:ParentCredential><v:Key>" & UPS_Process.XmlText(account.FedExCSPCSPid) &
+        Return "<v:WebAuthenticationDetail><v:ParentCredential><v:Key>" & UPS_Process.XmlText(account.FedExCSPUserid) &
             "</v:Key><v:Password>" & UPS_Process.XmlText(account.FedExCSPPassword) & "</v:Password></v:ParentCredential>" &
             "<v:UserCredential><v:Key>" & UPS_Process.XmlText(account.FedExUserid) & "</v:Key><v:Password>" &
             UPS_Process.XmlText(account.FedExPassword) & "</v:Password></v:UserCredential></v:WebAuthenticationDetail>" &

@@ -43,7 +43,7 @@ Public Class ShipmentStoreTests
         saver.TRACKING_NUMBER = "1ZTRACK" & batchId
         saver.PUBLISHED_FREIGHT = "12.40"
         saver.DISCOUNT_FREIGHT = "12.40"
-        saver.XMLForDcos = New Xml.XmlDocument
+        saver.XMLForDocs = New Xml.XmlDocument
         saver.SaveShipment()
 
         Assert.True(saver.ECSShippingNo > 0)
