@@ -1,6 +1,5 @@
 Imports System
 Imports System.Data
-Imports System.Threading
 Imports System.Data.SqlClient
 Imports System.Xml
 
